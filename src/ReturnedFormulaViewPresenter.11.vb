@@ -1,0 +1,61 @@
+Imports TALMEBEX.CSViewModule
+Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
+Imports TALMEBEX.Infrastructure.Interface
+Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
+
+Partial Public Class ReturnedFormulaViewPresenter
+    Inherits ClinicServicePresenter(Of IReturnedFormulaView)
+
+    Partial Public Class FormulaToReturn
+
+        Private Sub SetInfo()
+            ' Pairs every food category with each container, keeping only pairs for this
+            ' ContainerID. The shared lists must be loaded before this runs.
+            Dim allFoodCat = _allFoodCategories.
+            SelectMany(
+                Function(foodCat) _allProductContainers,
+                Function(foodCat, cont) New With {.foodCat = foodCat, .cont = cont}).
+                Where(Function(e) e.cont.ID = ContainerID)
+            ' Keeps the first combination where the product belongs to the container and to
+            ' the category; any further matches are ignored.
+            Dim prodWithFoodCont = allFoodCat.
+            SelectMany(
+                Function(e) _allProducts,
+                Function(e, prod) New With {.e = e, .prod = prod}).
+                Where(Function(e) e.prod.ID = e.e.cont.Prod_ID AndAlso e.e.foodCat.ID = e.prod.FC_ID).
+                Select(Function(e) New Tuple(Of cProdContainerReadOnly, cProductReadOnly, cFoodCategoryReadOnly)(e.e.cont, e.prod, e.e.foodCat)).
+                FirstOrDefault()
+
+            Dim left As Tuple(Of cProdContainerReadOnly, cProductReadOnly, cFoodCategoryReadOnly) = prodWithFoodCont
+            If left IsNot Nothing Then
+                _category = left.Item3.CategoryNr
+                _subCat = left.Item2.SubCategoryNr
+                _desc = left.Item1.FIDc.Trim
+                ' Example: category 3, subcategory 12 gives "03-012 desc" and code "03012";
+                ' values above 99 or 999 make these longer.
+                _display = _category.ToString("00") & "-" & _subCat.ToString("000") & " " & _desc
+                _catSubCode = _category.ToString("00") & _subCat.ToString("000")
+                ' True when FormulaIn is True; otherwise MedicalFoodIn must have a value, or
+                ' .Value throws.
+                _isFormula = If(left.Item3.FormulaIn = True, True, left.Item3.MedicalFoodIn).Value
+                _isValid = True
+            Else
+                ' The other fields keep their earlier values when no match is found.
+                _isValid = False
+            End If
+
+        End Sub
+
+    End Class
+
+    Private Class FormulaTotalsByPart
+        Public PartID As Guid
+        Public MaxQtyReturnable As Decimal
+        Public IssuedQty As Decimal
+        Public ReturnedQty As Decimal
+        Public PConID As Guid
+        Public IsFoster As Boolean
+        Public PreviousReturn As Decimal
+    End Class
+
+End Class

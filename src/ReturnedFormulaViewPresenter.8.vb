@@ -1,0 +1,70 @@
+Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
+Imports TALMEBEX.ClinicServicesDataModule
+Imports TALMEBEX.CSViewModule
+
+Partial Public Class ReturnedFormulaViewPresenter
+    Inherits ClinicServicePresenter(Of IReturnedFormulaView)
+
+    ''' <summary>
+    ''' A non-null formsToUse takes precedence, so retFormula is read only when formsToUse is
+    ''' Nothing.
+    ''' </summary>
+    Public Function UpdatePreviousPurchases(ByVal formsToUse As List(Of FormulaToReturn), Optional retFormula As cReturnedFormula = Nothing) As Decimal
+        Dim totalReturnedQty As Decimal
+        Dim totalPurchases As Decimal
+
+        If formsToUse IsNot Nothing Then
+
+            For Each form As FormulaToReturn In formsToUse
+
+                'check availability for current period
+                Dim undistributedFoods = From item In CurrentParticipantEconomicUnit.cEBTUndistributedFoodList Where (item.FoodRuleID = form.FoodRuleID)
+
+                ' Only the first unredeemed food with the matching food rule is used.
+                Dim ebtUndistFood = (From item In undistributedFoods).FirstOrDefault
+
+                If ebtUndistFood IsNot Nothing Then
+                    form.PreviousPurchases = ebtUndistFood.Quantity
+                    form.TotalReturned = ebtUndistFood.ReturnedQty + totalReturnedQty
+
+                Else
+                    ' PreviousPurchases is left as it was when no unredeemed food matches.
+                    form.TotalReturned = totalReturnedQty
+
+                End If
+
+            Next
+        Else
+            If retFormula IsNot Nothing Then
+                'chack new returns  or previous returned formulas 
+                Dim undistributedFoods = From item In CurrentParticipantEconomicUnit.cEBTUndistributedFoodList Where FilterByReturnedFormula(retFormula, item)
+
+                Dim ebtUndistFood = (From item In undistributedFoods).FirstOrDefault
+
+                If ebtUndistFood IsNot Nothing Then
+                    retFormula.TotalReturned = ebtUndistFood.ReturnedQty
+                    'total returned might be based on previous returned formulas
+                    If ebtUndistFood.ReturnFormulaList IsNot Nothing Then
+                        If ebtUndistFood.ReturnFormulaList.Contains(retFormula.ID) Then
+                            ' Deducts what this same return record already contributed so it is
+                            ' not counted twice, floored at zero. For example, ReturnedQty 5 with
+                            ' 3 recorded for this ID gives 2, and with 7 recorded gives 0.
+                            retFormula.TotalReturned = CDec(IIf(retFormula.TotalReturned - ebtUndistFood.ReturnFormulaList.Item(retFormula.ID) < 0, 0, retFormula.TotalReturned - ebtUndistFood.ReturnFormulaList.Item(retFormula.ID)))
+                        End If
+
+
+                    End If
+                End If
+
+            End If
+
+            UpdatePreviousPurchases = totalPurchases
+
+        End If
+
+
+    End Function
+
+ 
+
+End Class
