@@ -200,8 +200,9 @@ Public Class ReturnedFormulaView
         If bsParticipant.Count > 0 Then
             ' The grid shows the filtered list, so removals must also be made on
             ' cReturnedFormulaList.
-            bsRetForm.DataMember = "cFilteredReturnedFormulaList"
+            ' The source is set first: the member is looked up on the participants, not on a type.
             bsRetForm.DataSource = bsParticipant
+            bsRetForm.DataMember = "cFilteredReturnedFormulaList"
             bngPrimary.EnableNavigation = True
             grdReturnedFormula.RowValid = True
         Else
@@ -243,6 +244,7 @@ Public Class ReturnedFormulaView
 
         For Each formula As TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities.cReturnedFormula In formulasToBeRemoved
             bsRetForm.Remove(formula)
+            CType(bsParticipant.Current, cParticipant).cReturnedFormulaList.Remove(formula)
         Next
     End Sub
 

@@ -46,6 +46,22 @@ Partial Public Class ReturnedFormulaViewPresenter
 
         End Sub
 
+        ''' <summary>
+        ''' The food rule of a formula is its container, as for undistributed food.
+        ''' </summary>
+        Public ReadOnly Property FoodRuleID As Guid
+            Get
+                Return ContainerID
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' True when the issued or adjusted food's "CCSSS" code is this formula's.
+        ''' </summary>
+        Public Function IDMatches(ByVal catSubCatCode As String) As Boolean
+            Return catSubCatCode IsNot Nothing AndAlso catSubCatCode.Trim() = Me.CatSubCatCode
+        End Function
+
     End Class
 
     Private Class FormulaTotalsByPart

@@ -160,7 +160,7 @@ Partial Public Class ReturnedFormulaViewPresenter
                             fifContainerID = CType(_formulaTotals.Keys(i), System.Guid)
 
                             Dim qfoodIssued = From f In issuedList.Item(0).cEBTIssuedFoodList
-                                              Where f.FIDc = fifContainerID
+                                              Where f.PCon_ID = fifContainerID
                                               Select f.Quantity
 
                             ' Quantities are summed, so entries of 2 and 3 give 5, and a container
@@ -180,7 +180,7 @@ Partial Public Class ReturnedFormulaViewPresenter
                     fifContainerID = CType(_formulaTotals.Keys(i), System.Guid)
 
                     Dim qfoodIssued = From issuedFood In ebtIssue.cEBTIssuedFoodList
-                                      Where issuedFood.FIDc = fifContainerID
+                                      Where issuedFood.PCon_ID = fifContainerID
                                       Select issuedFood
 
                     Dim food As cEBTIssuedFood

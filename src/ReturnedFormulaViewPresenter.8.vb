@@ -65,6 +65,15 @@ Partial Public Class ReturnedFormulaViewPresenter
 
     End Function
 
+    ''' <summary>
+    ''' True when the undistributed food is the returned formula's: same container, first use
+    ''' date and income family, as the view's FindEBTundistributedFood matches it.
+    ''' </summary>
+    Private Function FilterByReturnedFormula(ByVal retFormula As cReturnedFormula, ByVal undistributedFood As cEBTUndistributedFood) As Boolean
+        Return undistributedFood.PCon_ID = retFormula.PCon_ID AndAlso undistributedFood.FirstUseDt = retFormula.FirstUseDt _
+            AndAlso undistributedFood.IncF_ID = CurrentParticipantEconomicUnit.ID
+    End Function
+
  
 
 End Class

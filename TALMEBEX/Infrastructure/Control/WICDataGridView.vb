@@ -1,0 +1,204 @@
+Namespace Infrastructure.Control
+
+    ''' <summary>
+    ''' Grid that enables its Add and Remove buttons by the user's rights and keeps the user on a
+    ''' row that failed validation until it is corrected or removed.
+    ''' </summary>
+    Public Class WICDataGridView
+        Inherits DataGridView
+
+        Private _addRowButton As Button = Nothing
+        Private _removeRowButton As Button = Nothing
+        Private _canAdd As Boolean = False
+        Private _canDelete As Boolean = False
+        Private _rowValid As Boolean = True
+        Private _listManager As CurrencyManager = Nothing
+        Private _boundSource As BindingSource = Nothing
+        Private _movingCurrentCell As Boolean = False
+
+        ''' <summary>Enabled when the user can add. May be Nothing.</summary>
+        Public Property AddRowButton() As Button
+            Get
+                Return _addRowButton
+            End Get
+            Set(ByVal value As Button)
+                _addRowButton = value
+                Me.RefreshButtons()
+            End Set
+        End Property
+
+        ''' <summary>Enabled when the user can delete and the grid has rows. May be Nothing.</summary>
+        Public Property RemoveRowButton() As Button
+            Get
+                Return _removeRowButton
+            End Get
+            Set(ByVal value As Button)
+                _removeRowButton = value
+                Me.RefreshButtons()
+            End Set
+        End Property
+
+        ''' <summary>False while the row RowEditing holds an error; True releases that row.</summary>
+        Public Property RowValid() As Boolean
+            Get
+                Return _rowValid
+            End Get
+            Set(ByVal value As Boolean)
+                _rowValid = value
+                If value Then
+                    Me.RowEditing = -1
+                End If
+            End Set
+        End Property
+
+        ''' <summary>The row the user is held on while RowValid is False; -1 for none.</summary>
+        Public Property RowEditing() As Integer = -1
+
+        Public Sub SetSecurity(ByVal canAdd As Boolean, ByVal canEdit As Boolean, ByVal canDelete As Boolean)
+            _canAdd = canAdd
+            _canDelete = canDelete
+            If Me.ReadOnly = canEdit Then
+                Me.ReadOnly = Not canEdit
+            End If
+            Me.RefreshButtons()
+        End Sub
+
+        ''' <summary>The grid's plain style: no column sorts.</summary>
+        Public Sub SetGridStyle()
+            For Each column As DataGridViewColumn In Me.Columns
+                column.SortMode = DataGridViewColumnSortMode.NotSortable
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Rows of the bound list, which can differ from RowCount while the grid is still taking
+        ''' in a change of that list; RowCount when the grid is not bound.
+        ''' </summary>
+        Private ReadOnly Property ListRowCount() As Integer
+            Get
+                If _listManager IsNot Nothing AndAlso Me.DataSource IsNot Nothing Then
+                    Return _listManager.Count
+                End If
+                Return Me.RowCount
+            End Get
+        End Property
+
+        Private Sub RefreshButtons()
+            If _addRowButton IsNot Nothing Then
+                _addRowButton.Enabled = _canAdd
+            End If
+            If _removeRowButton IsNot Nothing Then
+                _removeRowButton.Enabled = _canDelete AndAlso Me.ListRowCount > 0
+            End If
+        End Sub
+
+        Private Sub ListManager_ListChanged(ByVal sender As Object, ByVal e As ListChangedEventArgs)
+            Me.RefreshButtons()
+        End Sub
+
+        Protected Overrides Sub OnRowsAdded(ByVal e As DataGridViewRowsAddedEventArgs)
+            MyBase.OnRowsAdded(e)
+            Me.RefreshButtons()
+        End Sub
+
+        Protected Overrides Sub OnRowsRemoved(ByVal e As DataGridViewRowsRemovedEventArgs)
+            MyBase.OnRowsRemoved(e)
+            Me.RefreshButtons()
+        End Sub
+
+        ''' <summary>
+        ''' Also follows the bound list itself, since Mono raises no RowsAdded for rows that come
+        ''' from the list.
+        ''' </summary>
+        Protected Overrides Sub OnDataBindingComplete(ByVal e As DataGridViewBindingCompleteEventArgs)
+            MyBase.OnDataBindingComplete(e)
+            Dim manager As CurrencyManager = Nothing
+            If Me.DataSource IsNot Nothing AndAlso Me.BindingContext IsNot Nothing Then
+                manager = TryCast(Me.BindingContext(Me.DataSource, Me.DataMember), CurrencyManager)
+            End If
+            If manager IsNot _listManager Then
+                If _listManager IsNot Nothing Then
+                    RemoveHandler _listManager.ListChanged, AddressOf Me.ListManager_ListChanged
+                End If
+                _listManager = manager
+                If manager IsNot Nothing Then
+                    AddHandler manager.ListChanged, AddressOf Me.ListManager_ListChanged
+                End If
+            End If
+            Me.RefreshButtons()
+        End Sub
+
+        ''' <summary>
+        ''' A combo box cell shows the text of the item its value selects (Mono shows the value).
+        ''' </summary>
+        Protected Overrides Sub OnCellFormatting(ByVal e As DataGridViewCellFormattingEventArgs)
+            MyBase.OnCellFormatting(e)
+            Dim combo As DataGridViewComboBoxColumn = TryCast(Me.Columns(e.ColumnIndex), DataGridViewComboBoxColumn)
+            If combo Is Nothing OrElse combo.DataSource Is Nothing OrElse e.Value Is Nothing OrElse String.IsNullOrEmpty(combo.ValueMember) Then Return
+            For Each item As Object In CType(combo.DataSource, IList)
+                Dim props As PropertyDescriptorCollection = TypeDescriptor.GetProperties(item)
+                If Object.Equals(props(combo.ValueMember).GetValue(item), e.Value) Then
+                    e.Value = props(combo.DisplayMember).GetValue(item)
+                    e.FormattingApplied = True
+                    Return
+                End If
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Follows the bound BindingSource: when its source or member changes, the grid binds
+        ''' again so its columns take the new list's properties (Mono maps them only on binding).
+        ''' </summary>
+        Protected Overrides Sub OnDataSourceChanged(ByVal e As EventArgs)
+            MyBase.OnDataSourceChanged(e)
+            If _boundSource IsNot Nothing Then
+                RemoveHandler _boundSource.DataSourceChanged, AddressOf Me.BoundSource_Changed
+                RemoveHandler _boundSource.DataMemberChanged, AddressOf Me.BoundSource_Changed
+            End If
+            _boundSource = TryCast(Me.DataSource, BindingSource)
+            If _boundSource IsNot Nothing Then
+                AddHandler _boundSource.DataSourceChanged, AddressOf Me.BoundSource_Changed
+                AddHandler _boundSource.DataMemberChanged, AddressOf Me.BoundSource_Changed
+            End If
+        End Sub
+
+        Private Sub BoundSource_Changed(ByVal sender As Object, ByVal e As EventArgs)
+            Dim source As BindingSource = _boundSource
+            Me.DataSource = Nothing
+            Me.DataSource = source
+        End Sub
+
+        ''' <summary>
+        ''' While RowValid is False the current cell cannot leave the row RowEditing for another
+        ''' row (Mono raises no RowValidating to cancel); cells of that row can still be chosen.
+        ''' Nothing is held while the grid is still taking in a change of its list, such as the
+        ''' removal of that row.
+        ''' </summary>
+        Protected Overrides Function SetCurrentCellAddressCore(ByVal columnIndex As Integer, ByVal rowIndex As Integer, _
+            ByVal setAnchorCellAddress As Boolean, ByVal validateCurrentCell As Boolean, ByVal throughMouseClick As Boolean) As Boolean
+            Dim gridRows As Integer = Me.RowCount - If(Me.NewRowIndex >= 0, 1, 0)
+            If Not _rowValid AndAlso Me.RowEditing >= 0 AndAlso Me.RowEditing < gridRows AndAlso gridRows = Me.ListRowCount _
+                AndAlso Me.CurrentCellAddress.Y = Me.RowEditing AndAlso rowIndex >= 0 AndAlso rowIndex <> Me.RowEditing Then
+                Return False
+            End If
+            _movingCurrentCell = True
+            Try
+                Return MyBase.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
+            Finally
+                _movingCurrentCell = False
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' With EditOnEnter a cell that becomes current opens its editor only while the grid has
+        ''' the focus (Mono opens it also when rows are bound or the list moves); an explicit call
+        ''' always opens it.
+        ''' </summary>
+        Public Overrides Function BeginEdit(ByVal selectAll As Boolean) As Boolean
+            If _movingCurrentCell AndAlso Not Me.ContainsFocus Then Return False
+            Return MyBase.BeginEdit(selectAll)
+        End Function
+
+    End Class
+
+End Namespace
