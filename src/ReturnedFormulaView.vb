@@ -622,7 +622,7 @@ Public Class ReturnedFormulaView
                     btnAddRow.Enabled = _addRowButtonEnabledOnLoad AndAlso _canAdd AndAlso Not _presenter.CurrentActiveCard Is Nothing
                 End If
                 'Set the Remove Row button. It should be enabled if the current yet unsaved(i.e. new) record is current
-                If Not bsRetForm.Current Is Nothing Then
+                If bsRetForm.Position >= 0 AndAlso Not bsRetForm.Current Is Nothing Then
                     ' Remove is enabled for a new row when no row is locked or the locked row is
                     ' current, or when the return date was reissued.
                     btnRemoveRow.Enabled = ((CurrentReturnedFormula).isNew AndAlso _

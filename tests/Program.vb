@@ -125,6 +125,26 @@ Friend NotInheritable Class TestProgram
     End Sub
 
     ''' <summary>
+    ''' Presses a key in the open editor; True when the editor refuses it.
+    ''' </summary>
+    Public Function KeyRefused(ByVal key As Char) As Boolean
+        Dim press As New KeyPressEventArgs(key)
+        GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Grid.EditingControl, {press})
+        Return press.Handled
+    End Function
+
+    ''' <summary>
+    ''' Chooses an item in a combo box cell's editor and leaves the cell.
+    ''' </summary>
+    Public Sub Choose(ByVal row As Integer, ByVal column As String, ByVal value As Object)
+        Grid.CurrentCell = Grid.Rows(row).Cells(column)
+        Grid.BeginEdit(True)
+        CType(Grid.EditingControl, ComboBox).SelectedValue = value
+        Grid.EndEdit()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
     ''' Clicks a button that asks for confirmation and answers the question.
     ''' </summary>
     Public Sub ClickAndAnswer(ByVal button As Button, ByVal answer As String)

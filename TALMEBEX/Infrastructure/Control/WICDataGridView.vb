@@ -15,6 +15,7 @@ Namespace Infrastructure.Control
         Private _listManager As CurrencyManager = Nothing
         Private _boundSource As BindingSource = Nothing
         Private _movingCurrentCell As Boolean = False
+        Private _addingNew As Boolean = False
 
         ''' <summary>Enabled when the user can add. May be Nothing.</summary>
         Public Property AddRowButton() As Button
@@ -146,6 +147,16 @@ Namespace Infrastructure.Control
         End Sub
 
         ''' <summary>
+        ''' Combo box columns get cells that read a chosen item's text back as its value.
+        ''' </summary>
+        Protected Overrides Sub OnColumnAdded(ByVal e As DataGridViewColumnEventArgs)
+            MyBase.OnColumnAdded(e)
+            If TypeOf e.Column Is DataGridViewComboBoxColumn AndAlso Not TypeOf e.Column.CellTemplate Is ValueComboBoxCell Then
+                e.Column.CellTemplate = New ValueComboBoxCell()
+            End If
+        End Sub
+
+        ''' <summary>
         ''' Follows the bound BindingSource: when its source or member changes, the grid binds
         ''' again so its columns take the new list's properties (Mono maps them only on binding).
         ''' </summary>
@@ -154,12 +165,42 @@ Namespace Infrastructure.Control
             If _boundSource IsNot Nothing Then
                 RemoveHandler _boundSource.DataSourceChanged, AddressOf Me.BoundSource_Changed
                 RemoveHandler _boundSource.DataMemberChanged, AddressOf Me.BoundSource_Changed
+                RemoveHandler _boundSource.PositionChanged, AddressOf Me.BoundSource_PositionChanged
+                RemoveHandler _boundSource.AddingNew, AddressOf Me.BoundSource_AddingNew
+                RemoveHandler _boundSource.ListChanged, AddressOf Me.BoundSource_ListChanged
             End If
             _boundSource = TryCast(Me.DataSource, BindingSource)
             If _boundSource IsNot Nothing Then
                 AddHandler _boundSource.DataSourceChanged, AddressOf Me.BoundSource_Changed
                 AddHandler _boundSource.DataMemberChanged, AddressOf Me.BoundSource_Changed
+                AddHandler _boundSource.PositionChanged, AddressOf Me.BoundSource_PositionChanged
+                AddHandler _boundSource.AddingNew, AddressOf Me.BoundSource_AddingNew
+                AddHandler _boundSource.ListChanged, AddressOf Me.BoundSource_ListChanged
             End If
+        End Sub
+
+        Private Sub BoundSource_AddingNew(ByVal sender As Object, ByVal e As AddingNewEventArgs)
+            _addingNew = True
+        End Sub
+
+        ''' <summary>
+        ''' A row added by AddNew becomes the current one (Mono's BindingSource leaves the position).
+        ''' </summary>
+        Private Sub BoundSource_ListChanged(ByVal sender As Object, ByVal e As ListChangedEventArgs)
+            If _addingNew AndAlso e.ListChangedType = ListChangedType.ItemAdded Then
+                _addingNew = False
+                _boundSource.Position = e.NewIndex
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' The current row follows the bound source's position, e.g. onto a row just added.
+        ''' </summary>
+        Private Sub BoundSource_PositionChanged(ByVal sender As Object, ByVal e As EventArgs)
+            Dim position As Integer = _boundSource.Position
+            If position < 0 OrElse position >= Me.RowCount OrElse (Me.CurrentCell IsNot Nothing AndAlso Me.CurrentCell.RowIndex = position) Then Return
+            Dim column As Integer = If(Me.CurrentCell Is Nothing, 0, Me.CurrentCell.ColumnIndex)
+            Me.CurrentCell = Me.Rows(position).Cells(column)
         End Sub
 
         Private Sub BoundSource_Changed(ByVal sender As Object, ByVal e As EventArgs)
@@ -199,6 +240,28 @@ Namespace Infrastructure.Control
             Return MyBase.BeginEdit(selectAll)
         End Function
 
+    End Class
+
+    ''' <summary>
+    ''' A combo box cell whose chosen item's text is read back as that item's value (Mono reads
+    ''' the text itself as the value).
+    ''' </summary>
+    Public Class ValueComboBoxCell
+        Inherits DataGridViewComboBoxCell
+
+        Public Overrides Function ParseFormattedValue(ByVal formattedValue As Object, ByVal cellStyle As DataGridViewCellStyle, _
+            ByVal formattedValueTypeConverter As TypeConverter, ByVal valueTypeConverter As TypeConverter) As Object
+            Dim column As DataGridViewComboBoxColumn = TryCast(Me.OwningColumn, DataGridViewComboBoxColumn)
+            If column IsNot Nothing AndAlso TypeOf column.DataSource Is IList AndAlso Not String.IsNullOrEmpty(column.ValueMember) Then
+                For Each item As Object In CType(column.DataSource, IList)
+                    Dim props As PropertyDescriptorCollection = TypeDescriptor.GetProperties(item)
+                    If Object.Equals(CStr(props(column.DisplayMember).GetValue(item)), CStr(formattedValue)) Then
+                        Return props(column.ValueMember).GetValue(item)
+                    End If
+                Next
+            End If
+            Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
+        End Function
     End Class
 
 End Namespace
