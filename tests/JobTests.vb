@@ -57,4 +57,174 @@ Public Class JobTests
         End Using
     End Sub
 
+    <Fact()> _
+    Public Sub PaperChecks_ReportAndHoldTheBadRow()
+        Using program As New TestProgram()
+            program.MoveTo("Lucas")
+            program.AddButton.PerformClick()
+            program.Choose(0, "colFormulaReturned", SoyFormula)
+            program.TypeInto(0, "colQuantity", "5")
+            Assert.Contains("The quantity returned cannot be more than 4.", program.Messages)
+            Assert.False(program.Grid.RowValid)
+            program.AddButton.PerformClick()
+            Assert.Equal(1, program.Grid.Rows.Count)
+            program.TypeInto(0, "colQuantity", "0")
+            Assert.True(program.Grid.RowValid)
+            Assert.Empty(program.Messages)
+            program.AddButton.PerformClick()
+            program.Choose(1, "colFormulaReturned", SoyFormula)
+            program.TypeInto(1, "colQuantity", "0")
+            Assert.Equal({"Quantity must be more than 0.", "Enter the quantity of each formula returned; at least one quantity must be more than 0."}, program.Messages)
+            Assert.False(program.Grid.RowValid)
+        End Using
+        Using program As New TestProgram()
+            program.AddButton.PerformClick()
+            Assert.Contains("Returned Formula cannot be recorded: there is no current food instrument with formula.", program.Messages)
+        End Using
+        Using program As New TestProgram()
+            program.MoveTo("Diego")
+            program.AddButton.PerformClick()
+            Assert.Contains("Participant's WIC status is Terminated.", program.Messages)
+        End Using
+    End Sub
+
+    <Fact()> _
+    Public Sub PaperRemoveRow_DeletesTheSavedRowOnSave()
+        Using program As New TestProgram()
+            program.MoveTo("Sofia")
+            program.Grid.CurrentCell = program.Grid.Rows(1).Cells("colQuantity")
+            program.ClickAndAnswer(program.RemoveButton, "No")
+            Assert.Equal(2, program.Grid.Rows.Count)
+            program.Grid.CurrentCell = program.Grid.Rows(0).Cells("colQuantity")
+            program.Grid.CurrentCell = program.Grid.Rows(1).Cells("colQuantity")
+            program.ClickAndAnswer(program.RemoveButton, "Yes")
+            Assert.Equal(1, program.Grid.Rows.Count)
+            program.Window.Save()
+            program.Restart()
+            program.MoveTo("Sofia")
+            Assert.Equal(1, program.Grid.Rows.Count)
+            Assert.Equal("1", program.Cell(0, "colQuantity"))
+        End Using
+    End Sub
+
+    <Fact()> _
+    Public Sub GetBalance_AddsARowForEachFormulaLeftToReturn()
+        Using program As New TestProgram("EBT")
+            Assert.Equal("&Get Balance", program.AddButton.Text)
+            program.MoveTo("Sofia")
+            program.AddButton.PerformClick()
+            Assert.Equal(4, program.Grid.Rows.Count)
+            Assert.Equal("31-001 Infant Formula Powder 12.4 oz", program.Cell(2, "colEBTFormulaReturned"))
+            Assert.Equal("31-002 Soy Infant Formula Powder 12.9 oz", program.Cell(3, "colEBTFormulaReturned"))
+            Dim rows As List(Of cReturnedFormula) = program.Participant("Sofia").cReturnedFormulaList.Where(Function(r) r.isNew).ToList()
+            Assert.Equal({6D, 2D}, rows.Select(Function(r) r.MaxReturnAmt))
+        End Using
+        Using program As New TestProgram("EBT")
+            IO.File.WriteAllText(program.BalanceFile, "<Balances><Card Number=""6001000000001234""><Benefit ItemCode=""31001"" Units=""10"" /><Benefit ItemCode=""31002"" Units=""3"" /></Card></Balances>")
+            program.MoveTo("Sofia")
+            program.AddButton.PerformClick()
+            Assert.Equal(2, program.Grid.Rows.Count)
+            Assert.Contains("There is no formula left to return for this benefit period (Returned Formula).", program.Messages)
+        End Using
+    End Sub
+
+    <Fact()> _
+    Public Sub ReadCard_AddsTheSameRowsFromTheCardsHundredths()
+        Using program As New TestProgram("EBT", "Smart Card")
+            Assert.Equal("Read &Card", program.AddButton.Text)
+            program.MoveTo("Sofia")
+            program.AddButton.PerformClick()
+            Dim rows As List(Of cReturnedFormula) = program.Participant("Sofia").cReturnedFormulaList.Where(Function(r) r.isNew).ToList()
+            Assert.Equal({6D, 2D}, rows.Select(Function(r) r.MaxReturnAmt))
+        End Using
+    End Sub
+
+    <Fact()> _
+    Public Sub EBTQuantityEdit_RecalculatesTheMaximumAndTheHouseholdFood()
+        Using program As New TestProgram("EBT")
+            program.MoveTo("Sofia")
+            program.AddButton.PerformClick()
+            Dim food As cEBTUndistributedFood = program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0).cEBTUndistributedFoodList(0)
+            Assert.Equal(3D, food.ReturnedQty)
+            program.TypeInto(2, "colQuantity", "3")
+            Assert.Equal(5D, food.ReturnedQty)
+            program.TypeInto(2, "colQuantity", "7")
+            Assert.Contains("The quantity returned cannot be more than 6.", program.Messages)
+            Assert.Equal(5D, food.ReturnedQty)
+        End Using
+    End Sub
+
+    <Fact()> _
+    Public Sub EBTRemoveRow_OnlyNewRowsAndTheirFoodIsTakenBack()
+        Using program As New TestProgram("EBT")
+            program.MoveTo("Sofia")
+            program.AddButton.PerformClick()
+            Dim food As cEBTUndistributedFood = program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0).cEBTUndistributedFoodList(0)
+            program.Grid.CurrentCell = program.Grid.Rows(2).Cells("colQuantity")
+            Assert.True(program.RemoveButton.Enabled)
+            program.ClickAndAnswer(program.RemoveButton, "Yes")
+            Assert.Equal(3, program.Grid.Rows.Count)
+            Assert.Equal(2D, food.ReturnedQty)
+            program.Grid.CurrentCell = program.Grid.Rows(1).Cells("colQuantity")
+            Assert.False(program.RemoveButton.Enabled)
+        End Using
+    End Sub
+
+    <Fact()> _
+    Public Sub Save_WritesRowsAndHouseholdFoodAndDropsZeroRows()
+        Using program As New TestProgram()
+            program.MoveTo("Sofia")
+            program.AddButton.PerformClick()
+            program.Choose(2, "colFormulaReturned", InfantFormula)
+            program.TypeInto(2, "colQuantity", "3")
+            program.AddButton.PerformClick()
+            program.Choose(3, "colFormulaReturned", SoyFormula)
+            program.TypeInto(3, "colQuantity", "0")
+            program.Window.Save()
+            program.Restart()
+            program.MoveTo("Sofia")
+            Assert.Equal(3, program.Grid.Rows.Count)
+            Assert.Equal("3", program.Cell(2, "colQuantity"))
+        End Using
+        Using program As New TestProgram("EBT")
+            program.MoveTo("Sofia")
+            program.AddButton.PerformClick()
+            program.TypeInto(2, "colQuantity", "3")
+            program.Window.Save()
+            program.Restart()
+            Assert.Equal(6D, program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0).cEBTUndistributedFoodList.Sum(Function(f) f.ReturnedQty))
+            program.MoveTo("Sofia")
+            Assert.Equal(4, program.Grid.Rows.Count)
+        End Using
+    End Sub
+
+    <Fact()> _
+    Public Sub Rights_WithoutThemTheGridAndButtonsAreLocked()
+        Using program As New TestProgram(staff:=TestProgram.Viewer)
+            program.MoveTo("Sofia")
+            Assert.True(program.Grid.ReadOnly)
+            Assert.False(program.AddButton.Enabled)
+            Assert.False(program.RemoveButton.Enabled)
+        End Using
+        Using program As New TestProgram("EBT", runMode:="PROD", disconnected:=True)
+            program.MoveTo("Sofia")
+            Assert.False(program.AddButton.Enabled)
+        End Using
+    End Sub
+
+    <Fact()> _
+    Public Sub LeavingThePanel_DropsUnsavedZeroRows_AndShowOverAgeRebindsTheHeader()
+        Using program As New TestProgram()
+            program.MoveTo("Sofia")
+            program.Participant("Sofia").FirstName = "Sofie"
+            program.Window.ShowOverAgeAndDeceased()
+            Assert.Equal("Sofie Lopez", program.Find(Of Label)("lblNameData").Text)
+            program.AddButton.PerformClick()
+            program.Choose(2, "colFormulaReturned", InfantFormula)
+            program.TypeInto(2, "colQuantity", "0")
+            program.Window.Close()
+            Assert.Equal(2, program.Participant("Sofie").cReturnedFormulaList.Count)
+        End Using
+    End Sub
+
 End Class

@@ -100,10 +100,11 @@ Friend NotInheritable Class TestProgram
     End Property
 
     ''' <summary>
-    ''' Moves the participant navigator as the user does.
+    ''' Moves the participant navigator as the user does, only while it is on.
     ''' </summary>
     Public Sub MoveTo(ByVal firstName As String)
         Dim navigator As BindingNavigator = Window.Controls.Find("bngPrimary", True).Cast(Of BindingNavigator).SingleOrDefault()
+        If Not navigator.Enabled Then Throw New InvalidOperationException("The participant navigator is off.")
         Dim source As BindingSource = navigator.BindingSource
         source.Position = source.IndexOf(Participant(firstName))
         Application.DoEvents()

@@ -64,7 +64,7 @@ Namespace ClinicServicesDataModule
             Me.bngPrimary = New ParticipantNavigator() With {.Name = "bngPrimary"}
             Me.bngPrimary.BindingSource = Me.bsParticipant
             Me.pnlHeader = New Panel With {.Location = New Point(0, 27), .Size = New Size(800, 96), .BorderStyle = BorderStyle.FixedSingle}
-            Me.txtFocus = New TextBox With {.Location = New Point(-100, -100), .Size = New Size(1, 1), .TabStop = False}
+            Me.txtFocus = New TextBox With {.Name = "txtFocus", .Location = New Point(-100, -100), .Size = New Size(1, 1), .TabStop = False}
             Me.lblmodifiedDate = New Label With {.Location = New Point(12, 410), .AutoSize = True}
             Me.lblModifiedUser = New Label With {.Location = New Point(200, 410), .AutoSize = True}
             Me.baseNavigatorUserControl = New NavigatorUserControl()

@@ -28,7 +28,10 @@ Namespace Infrastructure.Control
             End Set
         End Property
 
-        ''' <summary>Enabled when the user can delete and the grid has rows. May be Nothing.</summary>
+        ''' <summary>
+        ''' Enabled when the user can delete and the grid has rows, again whenever another cell
+        ''' becomes current. May be Nothing.
+        ''' </summary>
         Public Property RemoveRowButton() As Button
             Get
                 Return _removeRowButton
@@ -99,6 +102,11 @@ Namespace Infrastructure.Control
 
         Protected Overrides Sub OnRowsAdded(ByVal e As DataGridViewRowsAddedEventArgs)
             MyBase.OnRowsAdded(e)
+            Me.RefreshButtons()
+        End Sub
+
+        Protected Overrides Sub OnCurrentCellChanged(ByVal e As EventArgs)
+            MyBase.OnCurrentCellChanged(e)
             Me.RefreshButtons()
         End Sub
 
@@ -190,6 +198,7 @@ Namespace Infrastructure.Control
             If _addingNew AndAlso e.ListChangedType = ListChangedType.ItemAdded Then
                 _addingNew = False
                 _boundSource.Position = e.NewIndex
+                Me.BoundSource_PositionChanged(sender, e)
             End If
         End Sub
 
