@@ -163,7 +163,6 @@ Namespace FoodRuleController.Interface.BusinessEntities
 
         Public Property ID As Guid
         Public Property CategoryNr As Byte
-        Public Property CategoryDc As String
         Public Property FormulaIn As Boolean?
         Public Property MedicalFoodIn As Boolean?
     End Class

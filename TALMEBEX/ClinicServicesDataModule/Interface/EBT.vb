@@ -28,7 +28,6 @@ Namespace ClinicServicesDataModule.Interface.BusinessEntities
     Public Class cEBTCard
         Inherits BusinessEntityBase
 
-        Public Property ID As Guid
         Public Property CardNr As Long
         ''' <summary>
         ''' "A" active, "H" hot (reported lost or stolen), anything else inactive.
@@ -54,7 +53,6 @@ Namespace ClinicServicesDataModule.Interface.BusinessEntities
     Public Class cEBTCardTransaction
         Inherits BusinessEntityBase
 
-        Public Property ID As Guid
         Public Property EBTTransactionTypeCd As String
         Public Property TransactionDt As DateTimeOffset?
     End Class
@@ -65,7 +63,6 @@ Namespace ClinicServicesDataModule.Interface.BusinessEntities
     Public Class cEBTIssuance
         Inherits BusinessEntityBase
 
-        Public Property ID As Guid
         Public Property EBTIssueTypeCd As String
         Public Property IssueDt As DateTimeOffset
         Public Property EffectiveStartDt As DateTimeOffset
@@ -101,7 +98,6 @@ Namespace ClinicServicesDataModule.Interface.BusinessEntities
     Public Class cEBTAdjustmentTransaction
         Inherits BusinessEntityBase
 
-        Public Property ID As Guid
         Public Property IssueDt As DateTimeOffset
         Public Property TransactionDt As DateTimeOffset?
         Public ReadOnly Property cEBTAdjustmentFoodList As New ClientList(Of cEBTAdjustmentFood)
@@ -121,7 +117,6 @@ Namespace ClinicServicesDataModule.Interface.BusinessEntities
     Public Class cParticipantEBTIssuance
         Inherits BusinessEntityBase
 
-        Public Property ID As Guid
         Public Property SFI_ID As Guid
         Public Property CreateDt As Date
         Public Property InsertDt As Date

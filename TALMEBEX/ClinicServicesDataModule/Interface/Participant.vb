@@ -18,7 +18,6 @@ Namespace ClinicServicesDataModule.Interface.BusinessEntities
         ''' </summary>
         Friend CurrentParticipant As cParticipant
 
-        Public Property ID As Guid
         Public Property FamilyFloatingDayToUse As Short
         Public ReadOnly Property cParticipantList As New ClientList(Of cParticipant)
         Public ReadOnly Property cIncomeFamilyList As New ClientList(Of cIncomeFamily)
@@ -131,7 +130,6 @@ Namespace ClinicServicesDataModule.Interface.BusinessEntities
     Public Class cParticipantStatus
         Inherits BusinessEntityBase
 
-        Public Property ID As Guid
         Public Property StatusDt As Date
         Public Property WICStatusCd As String
         Public Property Status As String
@@ -160,7 +158,6 @@ Namespace ClinicServicesDataModule.Interface.BusinessEntities
     Public Class cFI
         Inherits BusinessEntityBase
 
-        Public Property ID As Guid
         Public Property SFI_ID As Guid
         Public Property FISeqNr As Short
         Public Property PRX_ID As Guid?
