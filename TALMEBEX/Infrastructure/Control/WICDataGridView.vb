@@ -16,6 +16,7 @@ Namespace Infrastructure.Control
         Private _boundSource As BindingSource = Nothing
         Private _movingCurrentCell As Boolean = False
         Private _addingNew As Boolean = False
+        Private ReadOnly _hiddenWidths As New Dictionary(Of DataGridViewColumn, Integer)
 
         ''' <summary>Enabled when the user can add. May be Nothing.</summary>
         Public Property AddRowButton() As Button
@@ -121,6 +122,7 @@ Namespace Infrastructure.Control
         ''' </summary>
         Protected Overrides Sub OnDataBindingComplete(ByVal e As DataGridViewBindingCompleteEventArgs)
             MyBase.OnDataBindingComplete(e)
+            Me.FollowColumnVisibility()
             Dim manager As CurrencyManager = Nothing
             If Me.DataSource IsNot Nothing AndAlso Me.BindingContext IsNot Nothing Then
                 manager = TryCast(Me.BindingContext(Me.DataSource, Me.DataMember), CurrencyManager)
@@ -162,6 +164,24 @@ Namespace Infrastructure.Control
             If TypeOf e.Column Is DataGridViewComboBoxColumn AndAlso Not TypeOf e.Column.CellTemplate Is ValueComboBoxCell Then
                 e.Column.CellTemplate = New ValueComboBoxCell()
             End If
+        End Sub
+
+        ''' <summary>
+        ''' A hidden column is kept 2 pixels wide and gets its width back when shown (checked
+        ''' on binding and when the current cell moves): Mono counts hidden columns when it scrolls
+        ''' the current cell into view, and then stops painting the frozen column.
+        ''' </summary>
+        Private Sub FollowColumnVisibility()
+            For Each column As DataGridViewColumn In Me.Columns
+                If Not column.Visible AndAlso Not _hiddenWidths.ContainsKey(column) Then
+                    _hiddenWidths(column) = column.Width
+                    column.MinimumWidth = 2
+                    column.Width = 2
+                ElseIf column.Visible AndAlso _hiddenWidths.ContainsKey(column) Then
+                    column.Width = _hiddenWidths(column)
+                    _hiddenWidths.Remove(column)
+                End If
+            Next
         End Sub
 
         ''' <summary>
@@ -231,6 +251,7 @@ Namespace Infrastructure.Control
                 AndAlso Me.CurrentCellAddress.Y = Me.RowEditing AndAlso rowIndex >= 0 AndAlso rowIndex <> Me.RowEditing Then
                 Return False
             End If
+            Me.FollowColumnVisibility()
             _movingCurrentCell = True
             Try
                 Return MyBase.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
