@@ -186,7 +186,8 @@ End Namespace
 
 Namespace FoodRuleController.Interface.Services
     ''' <summary>
-    ''' The food rules. The data is held in memory, so refresh has nothing to reload.
+    ''' The food rules. Every food rule in the data is active and the data is held in memory,
+    ''' so neither flag changes what is returned.
     ''' </summary>
     Public Interface IFoodRuleService
         Function GetFoodCategories(ByVal activeOnly As Boolean, ByVal refresh As Boolean) As ClientList(Of BusinessEntities.cFoodCategoryReadOnly)

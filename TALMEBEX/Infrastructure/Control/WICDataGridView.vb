@@ -12,7 +12,6 @@ Namespace Infrastructure.Control
         Private _canAdd As Boolean = False
         Private _canDelete As Boolean = False
         Private _rowValid As Boolean = True
-        Private _listManager As CurrencyManager = Nothing
         Private _boundSource As BindingSource = Nothing
         Private _movingCurrentCell As Boolean = False
         Private _addingNew As Boolean = False
@@ -81,8 +80,8 @@ Namespace Infrastructure.Control
         ''' </summary>
         Private ReadOnly Property ListRowCount() As Integer
             Get
-                If _listManager IsNot Nothing AndAlso Me.DataSource IsNot Nothing Then
-                    Return _listManager.Count
+                If _boundSource IsNot Nothing Then
+                    Return _boundSource.Count
                 End If
                 Return Me.RowCount
             End Get
@@ -95,10 +94,6 @@ Namespace Infrastructure.Control
             If _removeRowButton IsNot Nothing Then
                 _removeRowButton.Enabled = _canDelete AndAlso Me.ListRowCount > 0
             End If
-        End Sub
-
-        Private Sub ListManager_ListChanged(ByVal sender As Object, ByVal e As ListChangedEventArgs)
-            Me.RefreshButtons()
         End Sub
 
         Protected Overrides Sub OnRowsAdded(ByVal e As DataGridViewRowsAddedEventArgs)
@@ -116,48 +111,14 @@ Namespace Infrastructure.Control
             Me.RefreshButtons()
         End Sub
 
-        ''' <summary>
-        ''' Also follows the bound list itself, since Mono raises no RowsAdded for rows that come
-        ''' from the list.
-        ''' </summary>
         Protected Overrides Sub OnDataBindingComplete(ByVal e As DataGridViewBindingCompleteEventArgs)
             MyBase.OnDataBindingComplete(e)
             Me.FollowColumnVisibility()
-            Dim manager As CurrencyManager = Nothing
-            If Me.DataSource IsNot Nothing AndAlso Me.BindingContext IsNot Nothing Then
-                manager = TryCast(Me.BindingContext(Me.DataSource, Me.DataMember), CurrencyManager)
-            End If
-            If manager IsNot _listManager Then
-                If _listManager IsNot Nothing Then
-                    RemoveHandler _listManager.ListChanged, AddressOf Me.ListManager_ListChanged
-                End If
-                _listManager = manager
-                If manager IsNot Nothing Then
-                    AddHandler manager.ListChanged, AddressOf Me.ListManager_ListChanged
-                End If
-            End If
             Me.RefreshButtons()
         End Sub
 
         ''' <summary>
-        ''' A combo box cell shows the text of the item its value selects (Mono shows the value).
-        ''' </summary>
-        Protected Overrides Sub OnCellFormatting(ByVal e As DataGridViewCellFormattingEventArgs)
-            MyBase.OnCellFormatting(e)
-            Dim combo As DataGridViewComboBoxColumn = TryCast(Me.Columns(e.ColumnIndex), DataGridViewComboBoxColumn)
-            If combo Is Nothing OrElse combo.DataSource Is Nothing OrElse e.Value Is Nothing OrElse String.IsNullOrEmpty(combo.ValueMember) Then Return
-            For Each item As Object In CType(combo.DataSource, IList)
-                Dim props As PropertyDescriptorCollection = TypeDescriptor.GetProperties(item)
-                If Object.Equals(props(combo.ValueMember).GetValue(item), e.Value) Then
-                    e.Value = props(combo.DisplayMember).GetValue(item)
-                    e.FormattingApplied = True
-                    Return
-                End If
-            Next
-        End Sub
-
-        ''' <summary>
-        ''' Combo box columns get cells that read a chosen item's text back as its value.
+        ''' Combo box columns get cells that map between an item's value and its text.
         ''' </summary>
         Protected Overrides Sub OnColumnAdded(ByVal e As DataGridViewColumnEventArgs)
             MyBase.OnColumnAdded(e)
@@ -212,9 +173,12 @@ Namespace Infrastructure.Control
         End Sub
 
         ''' <summary>
-        ''' A row added by AddNew becomes the current one (Mono's BindingSource leaves the position).
+        ''' The buttons follow the bound list (Mono raises no RowsAdded for rows that come from the
+        ''' list), and a row added by AddNew becomes the current one (Mono's BindingSource leaves
+        ''' the position).
         ''' </summary>
         Private Sub BoundSource_ListChanged(ByVal sender As Object, ByVal e As ListChangedEventArgs)
+            Me.RefreshButtons()
             If _addingNew AndAlso e.ListChangedType = ListChangedType.ItemAdded Then
                 _addingNew = False
                 _boundSource.Position = e.NewIndex
@@ -273,24 +237,46 @@ Namespace Infrastructure.Control
     End Class
 
     ''' <summary>
-    ''' A combo box cell whose chosen item's text is read back as that item's value (Mono reads
-    ''' the text itself as the value).
+    ''' A combo box cell that shows the text of the item its value selects and reads a chosen
+    ''' item's text back as that item's value (Mono shows and reads the value itself).
     ''' </summary>
     Public Class ValueComboBoxCell
         Inherits DataGridViewComboBoxCell
 
+        Protected Overrides Function GetFormattedValue(ByVal value As Object, ByVal rowIndex As Integer, ByRef cellStyle As DataGridViewCellStyle, _
+            ByVal valueTypeConverter As TypeConverter, ByVal formattedValueTypeConverter As TypeConverter, ByVal context As DataGridViewDataErrorContexts) As Object
+            Dim item As Object = Me.FindItem(Me.OwningColumnMember(False), value)
+            If item IsNot Nothing Then Return TypeDescriptor.GetProperties(item)(Me.OwningColumnMember(True)).GetValue(item)
+            Return MyBase.GetFormattedValue(value, rowIndex, cellStyle, valueTypeConverter, formattedValueTypeConverter, context)
+        End Function
+
         Public Overrides Function ParseFormattedValue(ByVal formattedValue As Object, ByVal cellStyle As DataGridViewCellStyle, _
             ByVal formattedValueTypeConverter As TypeConverter, ByVal valueTypeConverter As TypeConverter) As Object
-            Dim column As DataGridViewComboBoxColumn = TryCast(Me.OwningColumn, DataGridViewComboBoxColumn)
-            If column IsNot Nothing AndAlso TypeOf column.DataSource Is IList AndAlso Not String.IsNullOrEmpty(column.ValueMember) Then
-                For Each item As Object In CType(column.DataSource, IList)
-                    Dim props As PropertyDescriptorCollection = TypeDescriptor.GetProperties(item)
-                    If Object.Equals(CStr(props(column.DisplayMember).GetValue(item)), CStr(formattedValue)) Then
-                        Return props(column.ValueMember).GetValue(item)
-                    End If
-                Next
-            End If
+            Dim item As Object = Me.FindItem(Me.OwningColumnMember(True), CStr(formattedValue))
+            If item IsNot Nothing Then Return TypeDescriptor.GetProperties(item)(Me.OwningColumnMember(False)).GetValue(item)
             Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
+        End Function
+
+        ''' <summary>
+        ''' The column's DisplayMember (True) or ValueMember (False).
+        ''' </summary>
+        Private Function OwningColumnMember(ByVal display As Boolean) As String
+            Dim column As DataGridViewComboBoxColumn = CType(Me.OwningColumn, DataGridViewComboBoxColumn)
+            Return If(display, column.DisplayMember, column.ValueMember)
+        End Function
+
+        ''' <summary>
+        ''' The first item of the column's list whose member equals the value; Nothing when none does.
+        ''' </summary>
+        Private Function FindItem(ByVal member As String, ByVal value As Object) As Object
+            Dim column As DataGridViewComboBoxColumn = TryCast(Me.OwningColumn, DataGridViewComboBoxColumn)
+            If column Is Nothing OrElse Not TypeOf column.DataSource Is IList OrElse String.IsNullOrEmpty(member) OrElse value Is Nothing Then Return Nothing
+            For Each item As Object In CType(column.DataSource, IList)
+                Dim itemValue As Object = TypeDescriptor.GetProperties(item)(member).GetValue(item)
+                If TypeOf value Is String Then itemValue = CStr(itemValue)
+                If Object.Equals(itemValue, value) Then Return item
+            Next
+            Return Nothing
         End Function
     End Class
 
