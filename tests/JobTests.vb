@@ -52,6 +52,7 @@ Public Class JobTests
                          formulaBox.Items.Cast(Of cFIFoodItem)().Select(Function(f) f.CatSubCategoryDisplayName))
             program.Grid.CurrentCell = program.Grid.Rows(2).Cells("colQuantity")
             program.Grid.BeginEdit(True)
+            Assert.Equal(3, CType(program.Grid.EditingControl, TextBox).MaxLength)
             Assert.True(program.KeyRefused("x"))
             Assert.False(program.KeyRefused("7"))
         End Using
@@ -80,6 +81,8 @@ Public Class JobTests
         Using program As New TestProgram()
             program.AddButton.PerformClick()
             Assert.Contains("Returned Formula cannot be recorded: there is no current food instrument with formula.", program.Messages)
+            program.ClickAndAnswer(program.RemoveButton, "Yes")
+            Assert.Empty(program.Messages)
         End Using
         Using program As New TestProgram()
             program.MoveTo("Diego")
@@ -148,9 +151,13 @@ Public Class JobTests
             Assert.Equal(3D, food.ReturnedQty)
             program.TypeInto(2, "colQuantity", "3")
             Assert.Equal(5D, food.ReturnedQty)
-            program.TypeInto(2, "colQuantity", "7")
+            program.TypeInto(2, "colQuantity", "7", Keys.Enter)
             Assert.Contains("The quantity returned cannot be more than 6.", program.Messages)
             Assert.Equal(5D, food.ReturnedQty)
+            Assert.Equal(2, program.Grid.CurrentCellAddress.Y)
+            program.TypeInto(2, "colQuantity", "4", Keys.Enter)
+            Assert.True(program.Grid.RowValid)
+            Assert.Equal(6D, food.ReturnedQty)
         End Using
     End Sub
 
@@ -185,6 +192,17 @@ Public Class JobTests
             program.MoveTo("Sofia")
             Assert.Equal(3, program.Grid.Rows.Count)
             Assert.Equal("3", program.Cell(2, "colQuantity"))
+        End Using
+        Using program As New TestProgram()
+            program.MoveTo("Lucas")
+            program.AddButton.PerformClick()
+            program.Choose(0, "colFormulaReturned", SoyFormula)
+            program.TypeInto(0, "colQuantity", "3")
+            program.Grid.Focus()
+            program.Window.Save()
+            program.MoveTo("Sofia")
+            program.Window.Save()
+            Assert.Equal(New Date(Date.Today.Year, Date.Today.Month, 20).AddMonths(-1).ToString("MM/dd/yyyy"), program.Cell(0, "colReturnDate"))
         End Using
         Using program As New TestProgram("EBT")
             program.MoveTo("Sofia")

@@ -115,13 +115,17 @@ Friend NotInheritable Class TestProgram
     End Function
 
     ''' <summary>
-    ''' Types a value into a cell's editor and leaves the cell.
+    ''' Types a value into a cell's editor and leaves the cell, or presses the given key there.
     ''' </summary>
-    Public Sub TypeInto(ByVal row As Integer, ByVal column As String, ByVal text As String)
+    Public Sub TypeInto(ByVal row As Integer, ByVal column As String, ByVal text As String, Optional ByVal key As Keys = Keys.None)
         Grid.CurrentCell = Grid.Rows(row).Cells(column)
         Grid.BeginEdit(True)
         Grid.EditingControl.Text = text
-        Grid.EndEdit()
+        If key = Keys.None Then
+            Grid.EndEdit()
+        Else
+            GetType(Control).GetMethod("ProcessDialogKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Grid, {key})
+        End If
         Application.DoEvents()
     End Sub
 

@@ -129,8 +129,12 @@ Namespace CSViewModule
             RaiseEvent OnSystemMessages(Me, New EventArgs(Of List(Of String))((From m In messages Select m.PublicErrorDc).ToList()))
         End Sub
 
+        ''' <summary>
+        ''' Empties the whole message area: the system and the validation messages.
+        ''' </summary>
         Public Sub ClearSystemMessages()
             RaiseEvent OnSystemMessages(Me, New EventArgs(Of List(Of String))(New List(Of String)))
+            RaiseEvent OnValidationMessages(Me, New EventArgs(Of List(Of String))(New List(Of String)))
         End Sub
 
         Public Sub DisplayStatus(ByVal text As String)

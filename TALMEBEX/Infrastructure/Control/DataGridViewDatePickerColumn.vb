@@ -149,6 +149,14 @@ Namespace Infrastructure.Control
             End If
         End Sub
 
+        ''' <summary>Hides the picker when the edit ends (Mono leaves a cell's own editor shown).</summary>
+        Public Overrides Sub DetachEditingControl()
+            MyBase.DetachEditingControl()
+            If Me.DataGridView IsNot Nothing AndAlso TypeOf Me.DataGridView.EditingControl Is WICDateTimePicker Then
+                Me.DataGridView.EditingControl.Visible = False
+            End If
+        End Sub
+
         ''' <summary>Paints the formatted text, as a text cell does.</summary>
         Protected Overrides Sub Paint(ByVal graphics As Graphics, ByVal clipBounds As Rectangle, ByVal cellBounds As Rectangle, _
             ByVal rowIndex As Integer, ByVal cellState As DataGridViewElementStates, ByVal value As Object, ByVal formattedValue As Object, _

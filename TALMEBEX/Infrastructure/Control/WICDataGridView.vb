@@ -15,6 +15,7 @@ Namespace Infrastructure.Control
         Private _boundSource As BindingSource = Nothing
         Private _movingCurrentCell As Boolean = False
         Private _addingNew As Boolean = False
+        Private _takingFirstCell As Boolean = False
         Private ReadOnly _hiddenWidths As New Dictionary(Of DataGridViewColumn, Integer)
 
         ''' <summary>Enabled when the user can add. May be Nothing.</summary>
@@ -118,6 +119,18 @@ Namespace Infrastructure.Control
         End Sub
 
         ''' <summary>
+        ''' A text box editor takes at most its column's MaxInputLength characters (Mono does not
+        ''' hand it on).
+        ''' </summary>
+        Protected Overrides Sub OnEditingControlShowing(ByVal e As DataGridViewEditingControlShowingEventArgs)
+            Dim column As DataGridViewTextBoxColumn = TryCast(Me.CurrentCell.OwningColumn, DataGridViewTextBoxColumn)
+            If column IsNot Nothing AndAlso TypeOf e.Control Is TextBox Then
+                CType(e.Control, TextBox).MaxLength = column.MaxInputLength
+            End If
+            MyBase.OnEditingControlShowing(e)
+        End Sub
+
+        ''' <summary>
         ''' Combo box columns get cells that map between an item's value and its text.
         ''' </summary>
         Protected Overrides Sub OnColumnAdded(ByVal e As DataGridViewColumnEventArgs)
@@ -203,13 +216,21 @@ Namespace Infrastructure.Control
         End Sub
 
         ''' <summary>
-        ''' While RowValid is False the current cell cannot leave the row RowEditing for another
-        ''' row (Mono raises no RowValidating to cancel); cells of that row can still be chosen.
+        ''' An open edit is cancelled when the grid drops its current cell (its list was reset or
+        ''' emptied, so the edit's row may now show another item); one that leaves its row is
+        ''' committed first, so the row is validated before the current cell may leave it. While
+        ''' RowValid is False the current cell cannot leave the row RowEditing for another row
+        ''' (Mono raises no RowValidating to cancel); cells of that row can still be chosen.
         ''' Nothing is held while the grid is still taking in a change of its list, such as the
         ''' removal of that row.
         ''' </summary>
         Protected Overrides Function SetCurrentCellAddressCore(ByVal columnIndex As Integer, ByVal rowIndex As Integer, _
             ByVal setAnchorCellAddress As Boolean, ByVal validateCurrentCell As Boolean, ByVal throughMouseClick As Boolean) As Boolean
+            If rowIndex < 0 AndAlso Me.IsCurrentCellInEditMode Then
+                Me.CancelEdit()
+            ElseIf rowIndex <> Me.CurrentCellAddress.Y AndAlso Me.IsCurrentCellInEditMode Then
+                If Not Me.EndEdit() OrElse rowIndex >= Me.RowCount Then Return False
+            End If
             Dim gridRows As Integer = Me.RowCount - If(Me.NewRowIndex >= 0, 1, 0)
             If Not _rowValid AndAlso Me.RowEditing >= 0 AndAlso Me.RowEditing < gridRows AndAlso gridRows = Me.ListRowCount _
                 AndAlso Me.CurrentCellAddress.Y = Me.RowEditing AndAlso rowIndex >= 0 AndAlso rowIndex <> Me.RowEditing Then
@@ -217,6 +238,7 @@ Namespace Infrastructure.Control
             End If
             Me.FollowColumnVisibility()
             _movingCurrentCell = True
+            _takingFirstCell = Me.CurrentCellAddress.Y < 0
             Try
                 Return MyBase.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
             Finally
@@ -226,11 +248,11 @@ Namespace Infrastructure.Control
 
         ''' <summary>
         ''' With EditOnEnter a cell that becomes current opens its editor only while the grid has
-        ''' the focus (Mono opens it also when rows are bound or the list moves); an explicit call
-        ''' always opens it.
+        ''' the focus, and not when it is the first current cell after the rows were bound or
+        ''' reset (Mono opens it also then); an explicit call always opens it.
         ''' </summary>
         Public Overrides Function BeginEdit(ByVal selectAll As Boolean) As Boolean
-            If _movingCurrentCell AndAlso Not Me.ContainsFocus Then Return False
+            If _movingCurrentCell AndAlso (_takingFirstCell OrElse Not Me.ContainsFocus) Then Return False
             Return MyBase.BeginEdit(selectAll)
         End Function
 
