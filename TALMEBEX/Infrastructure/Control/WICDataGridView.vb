@@ -226,10 +226,12 @@ Namespace Infrastructure.Control
         ''' </summary>
         Protected Overrides Function SetCurrentCellAddressCore(ByVal columnIndex As Integer, ByVal rowIndex As Integer, _
             ByVal setAnchorCellAddress As Boolean, ByVal validateCurrentCell As Boolean, ByVal throughMouseClick As Boolean) As Boolean
-            If rowIndex < 0 AndAlso Me.IsCurrentCellInEditMode Then
-                Me.CancelEdit()
-            ElseIf rowIndex <> Me.CurrentCellAddress.Y AndAlso Me.IsCurrentCellInEditMode Then
-                If Not Me.EndEdit() OrElse rowIndex >= Me.RowCount Then Return False
+            If Me.IsCurrentCellInEditMode AndAlso rowIndex <> Me.CurrentCellAddress.Y Then
+                If rowIndex < 0 Then
+                    Me.CancelEdit()
+                ElseIf Not Me.EndEdit() OrElse rowIndex >= Me.RowCount Then
+                    Return False
+                End If
             End If
             Dim gridRows As Integer = Me.RowCount - If(Me.NewRowIndex >= 0, 1, 0)
             If Not _rowValid AndAlso Me.RowEditing >= 0 AndAlso Me.RowEditing < gridRows AndAlso gridRows = Me.ListRowCount _
