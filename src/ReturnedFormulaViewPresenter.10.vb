@@ -405,7 +405,7 @@ Partial Public Class ReturnedFormulaViewPresenter
 
                 ' Both dates are read with .Value, so they must be set whenever
                 ' TransferAvailDtTm is in the future.
-                If CurrentParticipantEconomicUnit.TransferFirstUseDtAsSaved.Value.Date >= FirstToUseDate.Value.Date Then
+                If CurrentParticipantEconomicUnit.TransferFirstUseDtAsSaved.Value.Date < FirstToUseDate.Value.Date Then
                     returnTransferAvailable = False
                 End If
 

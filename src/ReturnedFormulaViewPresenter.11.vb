@@ -35,9 +35,8 @@ Partial Public Class ReturnedFormulaViewPresenter
                 ' values above 99 or 999 make these longer.
                 _display = _category.ToString("00") & "-" & _subCat.ToString("000") & " " & _desc
                 _catSubCode = _category.ToString("00") & _subCat.ToString("000")
-                ' True when FormulaIn is True; otherwise MedicalFoodIn must have a value, or
-                ' .Value throws.
-                _isFormula = If(left.Item3.FormulaIn = True, True, left.Item3.MedicalFoodIn).Value
+                ' True when FormulaIn is True; otherwise MedicalFoodIn, False when it is not set.
+                _isFormula = If(left.Item3.FormulaIn = True, True, left.Item3.MedicalFoodIn).GetValueOrDefault()
                 _isValid = True
             Else
                 ' The other fields keep their earlier values when no match is found.

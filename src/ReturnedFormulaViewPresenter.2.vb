@@ -166,11 +166,14 @@ Partial Public Class ReturnedFormulaViewPresenter
                     End If
                 End If
                 ' These totals add up every returnable entry with the same container, so
-                ' entries of 3 and 2 give a MaxReturnAmt of 5.
-                Dim maxReturn As Decimal = _formulaCanBeRetuned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.AvailableForReturn).Sum()
-                retForm.MaxReturnAmt = maxReturn
-                retForm.TotalPurchased = _formulaCanBeRetuned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.TotalPurchases).Sum()
-                retForm.QuantityIssued = _formulaCanBeRetuned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.QuantityIssued).Sum()
+                ' entries of 3 and 2 give a MaxReturnAmt of 5. They are left unset while the
+                ' returnable list is not loaded.
+                If _formulaCanBeRetuned IsNot Nothing Then
+                    Dim maxReturn As Decimal = _formulaCanBeRetuned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.AvailableForReturn).Sum()
+                    retForm.MaxReturnAmt = maxReturn
+                    retForm.TotalPurchased = _formulaCanBeRetuned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.TotalPurchases).Sum()
+                    retForm.QuantityIssued = _formulaCanBeRetuned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.QuantityIssued).Sum()
+                End If
                 retForm.LastIssued = _lastIssueDate
             Case Else
                 If FirstToUseDate.HasValue AndAlso LastToUseDate.HasValue Then
@@ -220,6 +223,7 @@ Partial Public Class ReturnedFormulaViewPresenter
     Public Sub ClearLists()
         _fiFoodItems = Nothing
         _formsToReturn = Nothing
+        _formula = Nothing
     End Sub
 
     Public Function FormulaList() As ClientList(Of cFIFoodItem)
@@ -237,7 +241,7 @@ Partial Public Class ReturnedFormulaViewPresenter
             blankItem.ContainerID = Guid.Empty
             blankItem.FIDc = String.Empty
             ' A blank item at index 0 gives the list an empty choice. The list is built once
-            ' and kept while _formula is not Nothing. ClearLists does not reset it.
+            ' and kept until ClearLists resets it.
             _formula.Insert(0, blankItem)
         End If
         Return _formula

@@ -73,7 +73,7 @@ Partial Public Class ReturnedFormulaViewPresenter
             'Need to determine if the returned formula passed can be
             'updated or not.
             If IsEBTMode Then
-                isValidReturnedFormula = curReturnedFormula.isNew
+                isValidReturnedFormula = curReturnedFormula Is Nothing OrElse curReturnedFormula.isNew
             Else
 
                 'Find the current returned formula
@@ -208,6 +208,8 @@ Partial Public Class ReturnedFormulaViewPresenter
                                 End If
                             End If
                         End If
+                    Else
+                        attachedVR = New ValidationResults
                     End If
                 End If
 

@@ -83,15 +83,15 @@ Partial Public Class ReturnedFormulaViewPresenter
                         For Each fiItem As cFIFoodItem In fiFilteredSRX
                             If IsFormula(fiItem.CategoryNr) Then
                                 ' Uniqueness is by FIDc, so only the first item with a given
-                                ' description is kept for the list. Later items with the same
-                                ' description only add their quantity to the container total.
+                                ' description is kept for the list. Every item adds its quantity
+                                ' to its container's total.
                                 If Not uniqueFIList.ContainsKey(fiItem.FIDc) Then
                                     uniqueFIList.Add(fiItem.FIDc, fiItem)
 
                                     '****Update Formula Totals
                                     '_formulaTotals tracks total Returned formula units for ContainerID
                                     '****
-                                    _formulaTotals.Add(fiItem.ContainerID, Convert.ToInt16(fiItem.ItemQt))
+                                    _formulaTotals(fiItem.ContainerID) += Convert.ToInt16(fiItem.ItemQt)
 
                                 Else
                                     _formulaTotals(fiItem.ContainerID) += Convert.ToInt16(fiItem.ItemQt)
@@ -265,7 +265,7 @@ Partial Public Class ReturnedFormulaViewPresenter
             allReturnedFormula = EBTReturnableFormula(fIList)
         End If
 
-        Dim momPartID As Guid = _datamodule.CurrentParticipant.MomPart_ID.Value
+        Dim momPartID As Guid? = _datamodule.CurrentParticipant.MomPart_ID
         Dim HHmembers As ClientList(Of cParticipant) = New ClientList(Of cParticipant)()
         For Each hhMember As cParticipant In _datamodule.BenefitFamilyDatasetEntity.cBenefitFamilyList(0).CurrentParticipants
             Dim isInHhMemList? As Boolean = hhMember.MomPart_ID = momPartID

@@ -85,7 +85,7 @@ Partial Public Class ReturnedFormulaViewPresenter
                         If IsFormula(fif.CategoryNr) Then
                             If backHash.ContainsKey(fif.FIDc) = False Then
                                 backHash.Add(fif.FIDc, fif)
-                                _formulaTotals.Add(fif.ContainerID, Convert.ToInt16(fif.ItemQt))
+                                _formulaTotals(fif.ContainerID) += Convert.ToInt16(fif.ItemQt)
                             Else
                                 ' A repeated FIDc overwrites the quantity rather than adding to
                                 ' it.

@@ -339,9 +339,12 @@ Partial Public Class ReturnedFormulaViewPresenter
                     End If
                 End If
                 ' With no current saved issuance, the period starts on FirstDayOfPeriod of the
-                ' current month. This can be later than today. For example, day 15 gives the 15th
-                ' even when today is the 3rd.
-                _first = New Date(Date.Now.Year, Date.Now.Month, CInt(FirstDayOfPeriod))
+                ' current month, or of the previous month when that day is still to come; a day
+                ' past the month's end is its last day. For example, day 15 gives the 15th of
+                ' last month when today is the 3rd, and day 31 is the 30th in November.
+                Dim periodMonth As Date = Date.Today.AddDays(1 - Date.Today.Day)
+                If Date.Today.Day < Math.Min(CInt(FirstDayOfPeriod), Date.DaysInMonth(periodMonth.Year, periodMonth.Month)) Then periodMonth = periodMonth.AddMonths(-1)
+                _first = periodMonth.AddDays(Math.Min(CInt(FirstDayOfPeriod), Date.DaysInMonth(periodMonth.Year, periodMonth.Month)) - 1)
             Else
                 If CurrentFI IsNot Nothing Then
                     If CurrentFI.FirstUseDtAsSaved IsNot Nothing Then
@@ -447,7 +450,7 @@ Partial Public Class ReturnedFormulaViewPresenter
     ''' <summary>
     ''' MinValue marks that no issue date has been stored yet.
     ''' </summary>
-    Private _lastIssueDate As DateTimeOffset = Date.MinValue
+    Private _lastIssueDate As DateTimeOffset = DateTimeOffset.MinValue
 
 #End Region
 

@@ -21,6 +21,17 @@ Public Class JobTests
             Assert.Equal("Certified", program.Find(Of Label)("lblWICStatusData").Text)
             Assert.Equal(0, program.Grid.Rows.Count)
         End Using
+        Dim zone As String = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Asia/Tokyo")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Using program As New TestProgram()
+                Assert.Equal("Maria Lopez", program.Find(Of Label)("lblNameData").Text)
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("TZ", zone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
     End Sub
 
     <Fact()> _
@@ -89,6 +100,22 @@ Public Class JobTests
             program.AddButton.PerformClick()
             Assert.Contains("Participant's WIC status is Terminated.", program.Messages)
         End Using
+        Using program As New TestProgram()
+            program.Data.BenefitFamilyDataset.cFIFoodItemList(0).ContainerID = SoyFormula
+            program.MoveTo("Sofia")
+            program.AddButton.PerformClick()
+            program.Choose(2, "colFormulaReturned", SoyFormula)
+            program.TypeInto(2, "colQuantity", "12")
+            Assert.Contains("The quantity returned cannot be more than 11.", program.Messages)
+        End Using
+        Using program As New TestProgram()
+            Dim rows As List(Of cReturnedFormula) = program.Participant("Sofia").cReturnedFormulaList.ToList()
+            rows(0).LastUseDtNull = rows(1).LastUseDtNull
+            rows(0).FirstUseDtNull = Nothing
+            program.MoveTo("Sofia")
+            program.TypeInto(0, "colQuantity", "3")
+            Assert.Equal(program.Messages.Distinct().Count(), program.Messages.Count)
+        End Using
     End Sub
 
     <Fact()> _
@@ -114,6 +141,7 @@ Public Class JobTests
     Public Sub GetBalance_AddsARowForEachFormulaLeftToReturn()
         Using program As New TestProgram("EBT")
             Assert.Equal("&Get Balance", program.AddButton.Text)
+            program.Data.FoodCategories(1).MedicalFoodIn = Nothing
             program.MoveTo("Sofia")
             program.AddButton.PerformClick()
             Assert.Equal(4, program.Grid.Rows.Count)
@@ -128,6 +156,28 @@ Public Class JobTests
             program.AddButton.PerformClick()
             Assert.Equal(2, program.Grid.Rows.Count)
             Assert.Contains("There is no formula left to return for this benefit period (Returned Formula).", program.Messages)
+        End Using
+        Using program As New TestProgram("EBT")
+            Dim unit As cIncomeFamily = program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0)
+            unit.TransferAvailDtTm = Date.Today.AddMonths(6)
+            unit.TransferFirstUseDtAsSaved = Date.Today.AddMonths(-2)
+            Dim correction As New cEBTAdjustmentTransaction With {.IssueDt = Date.Today, .TransactionDt = Date.Today}
+            correction.cEBTAdjustmentFoodList.Add(New cEBTAdjustmentFood With {.PCon_ID = SoyFormula, .CatSubCatCodeAsSaved = "31002", .Quantity = 2D})
+            unit.cEBTCardList.Add(New cEBTCard With {.CardNr = 6001000000000042, .CardStatusCd = "I"})
+            unit.cEBTCardList(1).cEBTAdjustmentTransactionList.Add(correction)
+            program.MoveTo("Sofia")
+            program.AddButton.PerformClick()
+            Assert.Equal({6D, 2D}, program.Participant("Sofia").cReturnedFormulaList.Where(Function(r) r.isNew).Select(Function(r) r.MaxReturnAmt))
+        End Using
+        Using program As New TestProgram("EBT")
+            program.Data.SystemParameters.Find(Function(p) p.Name = "FI.FoodIssuanceCycle").CharacterValue = "Rolling"
+            program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).FamilyFloatingDayToUse = 31
+            program.Participant("Sofia").cParticipantEBTIssuanceList(1).LastUseDtAsSaved = Nothing
+            Dim periodStart As Date = If(Date.Today.AddDays(1).Day = 1, Date.Today, Date.Today.AddDays(-Date.Today.Day))
+            program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0).cEBTCardList(0).cEBTIssuanceList(1).cEBTUniqueIssuanceList(0).FirstUseDtAsSaved = periodStart
+            program.MoveTo("Sofia")
+            program.AddButton.PerformClick()
+            Assert.Equal(periodStart, program.Participant("Sofia").cReturnedFormulaList.Last().FirstUseDtNull.Value.Date)
         End Using
     End Sub
 
