@@ -158,7 +158,7 @@ Public Class JobTests
             Assert.Contains("There is no formula left to return for this benefit period (Returned Formula).", program.Messages)
         End Using
         Using program As New TestProgram("EBT")
-            Dim unit As cIncomeFamily = program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0)
+            Dim unit As cIncomeFamily = program.Household
             unit.TransferAvailDtTm = Date.Today.AddMonths(6)
             unit.TransferFirstUseDtAsSaved = Date.Today.AddMonths(-2)
             Dim correction As New cEBTAdjustmentTransaction With {.IssueDt = Date.Today, .TransactionDt = Date.Today}
@@ -174,7 +174,7 @@ Public Class JobTests
             program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).FamilyFloatingDayToUse = 31
             program.Participant("Sofia").cParticipantEBTIssuanceList(1).LastUseDtAsSaved = Nothing
             Dim periodStart As Date = If(Date.Today.AddDays(1).Day = 1, Date.Today, Date.Today.AddDays(-Date.Today.Day))
-            program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0).cEBTCardList(0).cEBTIssuanceList(1).cEBTUniqueIssuanceList(0).FirstUseDtAsSaved = periodStart
+            program.Household.cEBTCardList(0).cEBTIssuanceList(1).cEBTUniqueIssuanceList(0).FirstUseDtAsSaved = periodStart
             program.MoveTo("Sofia")
             program.AddButton.PerformClick()
             Assert.Equal(periodStart, program.Participant("Sofia").cReturnedFormulaList.Last().FirstUseDtNull.Value.Date)
@@ -197,7 +197,7 @@ Public Class JobTests
         Using program As New TestProgram("EBT")
             program.MoveTo("Sofia")
             program.AddButton.PerformClick()
-            Dim food As cEBTUndistributedFood = program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0).cEBTUndistributedFoodList(0)
+            Dim food As cEBTUndistributedFood = program.Household.cEBTUndistributedFoodList(0)
             Assert.Equal(3D, food.ReturnedQty)
             program.TypeInto(2, "colQuantity", "3")
             Assert.Equal(5D, food.ReturnedQty)
@@ -216,7 +216,7 @@ Public Class JobTests
         Using program As New TestProgram("EBT")
             program.MoveTo("Sofia")
             program.AddButton.PerformClick()
-            Dim food As cEBTUndistributedFood = program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0).cEBTUndistributedFoodList(0)
+            Dim food As cEBTUndistributedFood = program.Household.cEBTUndistributedFoodList(0)
             program.Grid.CurrentCell = program.Grid.Rows(2).Cells("colQuantity")
             Assert.True(program.RemoveButton.Enabled)
             program.ClickAndAnswer(program.RemoveButton, "Yes")
@@ -260,7 +260,7 @@ Public Class JobTests
             program.TypeInto(2, "colQuantity", "3")
             program.Window.Save()
             program.Restart()
-            Assert.Equal(6D, program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0).cEBTUndistributedFoodList.Sum(Function(f) f.ReturnedQty))
+            Assert.Equal(6D, program.Household.cEBTUndistributedFoodList.Sum(Function(f) f.ReturnedQty))
             program.MoveTo("Sofia")
             Assert.Equal(4, program.Grid.Rows.Count)
         End Using

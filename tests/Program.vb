@@ -93,6 +93,12 @@ Friend NotInheritable Class TestProgram
         End Get
     End Property
 
+    Public ReadOnly Property Household As cIncomeFamily
+        Get
+            Return Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0)
+        End Get
+    End Property
+
     Public ReadOnly Property Participant(ByVal firstName As String) As cParticipant
         Get
             Return Data.BenefitFamilyDataset.cBenefitFamilyList(0).cParticipantList.Single(Function(p) p.FirstName = firstName)

@@ -54,12 +54,12 @@ Public Class RuleTests
         Using program As New TestProgram("EBT")
             program.MoveTo("Sofia")
             program.AddButton.PerformClick()
-            Dim foods As ClientList(Of cEBTUndistributedFood) = program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0).cEBTUndistributedFoodList
+            Dim foods As ClientList(Of cEBTUndistributedFood) = program.Household.cEBTUndistributedFoodList
             Assert.Equal({3D, 1D}, foods.Select(Function(f) f.ReturnedQty))
             program.Grid.CurrentCell = program.Grid.Rows(3).Cells("colQuantity")
             program.ClickAndAnswer(program.RemoveButton, "Yes")
             Assert.Equal(1, foods.Count)
-            Assert.Empty(program.Data.BenefitFamilyDataset.cBenefitFamilyList(0).cIncomeFamilyList(0).cEBTUndistributedFoodDeletedList)
+            Assert.Empty(program.Household.cEBTUndistributedFoodDeletedList)
         End Using
     End Sub
 
