@@ -197,10 +197,10 @@ Partial Public Class ReturnedFormulaViewPresenter
                         ' the count of distinct PartIDs is used.
                         If (ebtIssue.EBTIssueTypeCd = "REIS") Then
 
-                            Dim partContainerIDList As New ClientList(Of Guid)
+                            Dim partIDList As New ClientList(Of Guid)
                             For Each p In _allPartLastIssFormula
-                                If partContainerIDList.Contains(p.PartID) = False Then
-                                    partContainerIDList.Add(p.PartID)
+                                If partIDList.Contains(p.PartID) = False Then
+                                    partIDList.Add(p.PartID)
                                 End If
                             Next
 
@@ -208,7 +208,7 @@ Partial Public Class ReturnedFormulaViewPresenter
                                             Where f.ContainerID = fifContainerID
 
                             If qfoodIssue Is Nothing OrElse qfoodIssue.Count = 0 Then
-                                If partContainerIDList.Count > 0 Then
+                                If partIDList.Count > 0 Then
                                     returnable = False
                                 End If
                             End If

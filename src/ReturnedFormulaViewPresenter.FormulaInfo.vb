@@ -26,17 +26,16 @@ Partial Public Class ReturnedFormulaViewPresenter
                 Select(Function(e) New Tuple(Of cProdContainerReadOnly, cProductReadOnly, cFoodCategoryReadOnly)(e.e.cont, e.prod, e.e.foodCat)).
                 FirstOrDefault()
 
-            Dim left As Tuple(Of cProdContainerReadOnly, cProductReadOnly, cFoodCategoryReadOnly) = prodWithFoodCont
-            If left IsNot Nothing Then
-                _category = left.Item3.CategoryNr
-                _subCat = left.Item2.SubCategoryNr
-                _desc = left.Item1.FIDc.Trim
+            If prodWithFoodCont IsNot Nothing Then
+                _category = prodWithFoodCont.Item3.CategoryNr
+                _subCat = prodWithFoodCont.Item2.SubCategoryNr
+                _desc = prodWithFoodCont.Item1.FIDc.Trim
                 ' Example: category 3, subcategory 12 gives "03-012 desc" and code "03012";
                 ' values above 99 or 999 make these longer.
                 _display = _category.ToString("00") & "-" & _subCat.ToString("000") & " " & _desc
                 _catSubCode = _category.ToString("00") & _subCat.ToString("000")
                 ' True when FormulaIn is True; otherwise MedicalFoodIn, False when it is not set.
-                _isFormula = If(left.Item3.FormulaIn = True, True, left.Item3.MedicalFoodIn).GetValueOrDefault()
+                _isFormula = If(prodWithFoodCont.Item3.FormulaIn = True, True, prodWithFoodCont.Item3.MedicalFoodIn).GetValueOrDefault()
                 _isValid = True
             Else
                 ' The other fields keep their earlier values when no match is found.

@@ -399,19 +399,19 @@ Partial Public Class ReturnedFormulaViewPresenter
     ''' </summary>
     Public Function IsTransferActive()
 
-        Dim returnTransferAvailable As Boolean = True
+        Dim transferInactive As Boolean = True
         If CurrentParticipantEconomicUnit.TransferAvailDtTm.HasValue Then
             If CurrentParticipantEconomicUnit.TransferAvailDtTm.Value > DateTime.Now Then
 
                 ' Both dates are read with .Value, so they must be set whenever
                 ' TransferAvailDtTm is in the future.
                 If CurrentParticipantEconomicUnit.TransferFirstUseDtAsSaved.Value.Date < FirstToUseDate.Value.Date Then
-                    returnTransferAvailable = False
+                    transferInactive = False
                 End If
 
             End If
         End If
-        Return Not returnTransferAvailable
+        Return Not transferInactive
 
 
     End Function
@@ -423,11 +423,11 @@ Partial Public Class ReturnedFormulaViewPresenter
 
         Dim cardNumber As String = String.Empty
         If _datamodule.BenefitFamily IsNot Nothing Then
-            Dim cardNr = CurrentActiveCard
-            If cardNr IsNot Nothing Then
+            Dim activeCard = CurrentActiveCard
+            If activeCard IsNot Nothing Then
                 ' Pads the card number to 16 digits with leading zeros, so 1234 becomes
                 ' "0000000000001234".
-                cardNumber = cardNr.CardNr.ToString("0000000000000000")
+                cardNumber = activeCard.CardNr.ToString("0000000000000000")
             End If
         End If
 

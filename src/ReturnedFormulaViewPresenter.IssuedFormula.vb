@@ -202,7 +202,7 @@ Partial Public Class ReturnedFormulaViewPresenter
 
     Public Function GetReturnedFormula() As ClientList(Of cFIFoodItem)
         ' Cleared first and assigned again only after the list is complete.
-        _formulaCanBeRetuned = Nothing
+        _formulaCanBeReturned = Nothing
         Dim result = New ClientList(Of cFIFoodItem)
         FormulaToReturn.Init(_foodRuleService)
         Dim formulaList = AllReturnableFormula(True)
@@ -222,7 +222,7 @@ Partial Public Class ReturnedFormulaViewPresenter
         Next
         ' The stored list matches what is displayed, holding only formula with a positive
         ' AvailableForReturn.
-        Me._formulaCanBeRetuned = formulaList
+        Me._formulaCanBeReturned = formulaList
         Me._returnableFormula = result
         Return result
     End Function

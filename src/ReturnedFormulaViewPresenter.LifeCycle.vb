@@ -155,7 +155,7 @@ Partial Public Class ReturnedFormulaViewPresenter
                 If IsEBTMode Then
                     ' The quantity is set to 1 and undistributed food is looked up only when
                     ' more than one returnable entry exists.
-                    If _formulaCanBeRetuned IsNot Nothing AndAlso _formulaCanBeRetuned.Count > 1 Then
+                    If _formulaCanBeReturned IsNot Nothing AndAlso _formulaCanBeReturned.Count > 1 Then
                         retForm.QuantityNull = 1S
                         View.FindEBTundistributedFood(retForm, True, _datamodule.CurrentParticipant)
                     End If
@@ -168,11 +168,11 @@ Partial Public Class ReturnedFormulaViewPresenter
                 ' These totals add up every returnable entry with the same container, so
                 ' entries of 3 and 2 give a MaxReturnAmt of 5. They are left unset while the
                 ' returnable list is not loaded.
-                If _formulaCanBeRetuned IsNot Nothing Then
-                    Dim maxReturn As Decimal = _formulaCanBeRetuned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.AvailableForReturn).Sum()
+                If _formulaCanBeReturned IsNot Nothing Then
+                    Dim maxReturn As Decimal = _formulaCanBeReturned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.AvailableForReturn).Sum()
                     retForm.MaxReturnAmt = maxReturn
-                    retForm.TotalPurchased = _formulaCanBeRetuned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.TotalPurchases).Sum()
-                    retForm.QuantityIssued = _formulaCanBeRetuned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.QuantityIssued).Sum()
+                    retForm.TotalPurchased = _formulaCanBeReturned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.TotalPurchases).Sum()
+                    retForm.QuantityIssued = _formulaCanBeReturned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.QuantityIssued).Sum()
                 End If
                 retForm.LastIssued = _lastIssueDate
             Case Else

@@ -29,9 +29,9 @@ Partial Public Class ReturnedFormulaViewPresenter
    Dim firstIssuedFood As Decimal
    firstIssuedFood = 0
    If (firstIssue IsNot Nothing) Then
-    Dim thingy As cEBTIssuedFood = firstIssue.cEBTIssuedFoodList.Find(Function(IssuedFood) formToUse.IDMatches(IssuedFood.CatSubCatCode))
-    If (thingy IsNot Nothing) Then
-     firstIssuedFood = thingy.Quantity
+    Dim matchingFood As cEBTIssuedFood = firstIssue.cEBTIssuedFoodList.Find(Function(IssuedFood) formToUse.IDMatches(IssuedFood.CatSubCatCode))
+    If (matchingFood IsNot Nothing) Then
+     firstIssuedFood = matchingFood.Quantity
     End If
 
    End If

@@ -255,14 +255,14 @@ Partial Public Class ReturnedFormulaViewPresenter
         ' The list is rebuilt on every call, so earlier results are dropped.
         _returnableFormula = New ClientList(Of cFIFoodItem)
         Dim allReturnedFormula As ClientList(Of cFIFoodItem) = Nothing
-        Dim fIList As ClientList(Of cParticipantEBTIssuance) = Nothing
+        Dim ebtIssuances As ClientList(Of cParticipantEBTIssuance) = Nothing
 
         'If in EBT last to use date get returned formulas that return into
         'last to use date
-        fIList = _datamodule.CurrentParticipant.EBTIssuanceList(FirstToUseDate.Value, LastToUseDate.Value)
+        ebtIssuances = _datamodule.CurrentParticipant.EBTIssuanceList(FirstToUseDate.Value, LastToUseDate.Value)
 
-        If fIList IsNot Nothing AndAlso fIList.Count > 0 Then
-            allReturnedFormula = EBTReturnableFormula(fIList)
+        If ebtIssuances IsNot Nothing AndAlso ebtIssuances.Count > 0 Then
+            allReturnedFormula = EBTReturnableFormula(ebtIssuances)
         End If
 
         Dim momPartID As Guid? = _datamodule.CurrentParticipant.MomPart_ID

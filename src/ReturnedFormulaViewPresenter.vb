@@ -266,7 +266,7 @@ Partial Public Class ReturnedFormulaViewPresenter
     Private _rowWithError As Integer
     Private _formulasToRemove As New ClientList(Of Guid)
     Private _formsToReturn As List(Of FormulaToReturn)
-    Private _formulaCanBeRetuned As List(Of FormulaToReturn)
+    Private _formulaCanBeReturned As List(Of FormulaToReturn)
 
     ''' <summary>
     ''' Returns True when no issuance on any card in CardsToConsider covers ReturnDate. The start
