@@ -316,10 +316,8 @@ Public Class ReturnedFormulaView
 
     Private Function AllRowsValidation() As Boolean
         'validates all rows
-        Dim result As Boolean = True
-
         'Returns True if Grid has no errors
-        result = _presenter.Validate(bsRetForm, False)
+        Dim result As Boolean = _presenter.Validate(bsRetForm, False)
 
         If result = False Then
             'Prevent deletion of the last row in the grid
@@ -625,7 +623,7 @@ Public Class ReturnedFormulaView
                 If bsRetForm.Position >= 0 AndAlso Not bsRetForm.Current Is Nothing Then
                     ' Remove is enabled for a new row when no row is locked or the locked row is
                     ' current, or when the return date was reissued.
-                    btnRemoveRow.Enabled = ((CurrentReturnedFormula).isNew AndAlso _
+                    btnRemoveRow.Enabled = (CurrentReturnedFormula.isNew AndAlso _
                         (grdReturnedFormula.RowEditing = -1 OrElse grdReturnedFormula.RowEditing = bsRetForm.Position)) OrElse _
                         _presenter.HasBeenReIssued(CurrentReturnedFormula.ReturnDt.DateTime)
                 End If
@@ -661,7 +659,6 @@ Public Class ReturnedFormulaView
 
         Dim ebtUndisFood As cEBTUndistributedFood = Nothing
         Dim criteria As New Hashtable
-        Dim retVal As New Hashtable
         Dim incFam As cIncomeFamily = Nothing
         Dim oldDefaultQty As Integer = 0
 

@@ -47,7 +47,6 @@ Partial Public Class ReturnedFormulaViewPresenter
         Dim fifList As New ClientList(Of cFIFoodItem)
         Dim backFIFList As New ClientList(Of cFIFoodItem)
         Dim returnableFIF As New ClientList(Of cFIFoodItem)
-        Dim ebtIssueDate As DateTime
         Dim backHash As New SortedList(Of String, cFIFoodItem)
         Dim userIssueDate As DateTime
 
@@ -63,7 +62,6 @@ Partial Public Class ReturnedFormulaViewPresenter
 
         ' MinValue makes the first issuance always start a new group.
         userIssueDate = DateTime.MinValue
-        ebtIssueDate = DateTime.MinValue
 
         'loop for the very recent issuance for each user issued date.
         For Each partebtIssuance In ebtIssuance
@@ -71,7 +69,6 @@ Partial Public Class ReturnedFormulaViewPresenter
             ' previous row is compared, not all dates seen so far.
             If partebtIssuance.FirstUseDtAsSaved.Value.Date <> userIssueDate.Date Then
                 userIssueDate = partebtIssuance.FirstUseDtAsSaved.Value.Date
-                ebtIssueDate = partebtIssuance.InsertDt
                 fifList = FIFoodItems
 
                 If backHash IsNot Nothing Then
@@ -191,7 +188,7 @@ Partial Public Class ReturnedFormulaViewPresenter
                     Else
                         ' A container missing from the latest issuance is removed from the totals
                         ' unless a check below clears this flag.
-                        Dim returnable As Object = True
+                        Dim returnable As Boolean = True
                         ' For REIS the container is kept when the participant has no filtered
                         ' returned formula for it and _allPartLastIssFormula is not empty. Only
                         ' the count of distinct PartIDs is used.

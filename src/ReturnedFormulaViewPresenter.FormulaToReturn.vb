@@ -397,7 +397,7 @@ Partial Public Class ReturnedFormulaViewPresenter
     ''' saved transfer first-use date is before FirstToUseDate. In every other case this returns
     ''' False.
     ''' </summary>
-    Public Function IsTransferActive()
+    Public Function IsTransferActive() As Boolean
 
         Dim transferInactive As Boolean = True
         If CurrentParticipantEconomicUnit.TransferAvailDtTm.HasValue Then

@@ -18,15 +18,11 @@ Partial Public Class ReturnedFormulaViewPresenter
         Dim issuedFormulaList As ClientList(Of cParticipantEBTIssuance) = Nothing
         Dim allIssuedFormula As New ClientList(Of FormulaTotalsByPart)
         Dim dateFormulaList As New ClientList(Of cFIFoodItem)
-        Dim formulaList As New ClientList(Of cFIFoodItem)
-        Dim newFoodItemsList As New ClientList(Of cFIFoodItem)
-        Dim uniqueFoodItemList As New SortedList(Of String, cFIFoodItem)
 
         For Each participant As cParticipant In _datamodule.BenefitFamily.CurrentParticipants
             issuedFormulaList = participant.EBTIssuanceList(FirstToUseDate.Value, LastToUseDate.Value)
 
             Dim consolidateIssuances As New ClientList(Of cParticipantEBTIssuance)
-            Dim allIssuedFormulaListByDate As New ClientList(Of cFIFoodItem)
 
 
             If (Not issuedFormulaList Is Nothing) AndAlso issuedFormulaList.Count > 0 Then
@@ -38,7 +34,6 @@ Partial Public Class ReturnedFormulaViewPresenter
                 consolidateIssuances.SortList("CreateDt", ComponentModel.ListSortDirection.Descending)
 
                 Dim checkFirstUsedDate As Date = Date.MinValue
-                Dim checkInsertDate As Date = Date.MinValue
 
                 For Each issuance As cParticipantEBTIssuance In consolidateIssuances
                     ' Only the first issuance in each run with the same first-use date is
@@ -46,7 +41,6 @@ Partial Public Class ReturnedFormulaViewPresenter
                     ' in the run. FirstUseDtAsSaved must have a value here, or .Value throws.
                     If issuance.FirstUseDtAsSaved.Value.Date <> checkFirstUsedDate.Date Then
                         checkFirstUsedDate = issuance.FirstUseDtAsSaved.Value.Date
-                        checkInsertDate = issuance.InsertDt
 
                         Dim lcEBTsFoodItemCriteria As New Hashtable
                         lcEBTsFoodItemCriteria.Add("SFI_ID", issuance.SFI_ID)
@@ -105,7 +99,6 @@ Partial Public Class ReturnedFormulaViewPresenter
     ''' </summary>
     Private Function SortIssuances(ByVal ebtIssuanceList As ClientList(Of cParticipantEBTIssuance)) As ClientList(Of cParticipantEBTIssuance)
         Dim lcConsolidateList As New ClientList(Of cParticipantEBTIssuance)
-        Dim lcAllIssuedFormulaList As ClientList(Of cFIFoodItem) = Me.FIFoodItems
         Dim lcEBTIssuedItem As ClientList(Of cParticipantEBTIssuance)
         Dim lcEBTsFoodItem As ClientList(Of cFIFoodItem)
 
@@ -117,12 +110,10 @@ Partial Public Class ReturnedFormulaViewPresenter
         lcConsolidateList.SortList("CreateDt", ComponentModel.ListSortDirection.Descending)
 
         Dim lcCheckFirstUsedDate As Date = Date.MinValue
-        Dim lcCheckInsertDate As Date = Date.MinValue
 
         For Each cEBTIssuanceRecord As cParticipantEBTIssuance In lcConsolidateList
             If cEBTIssuanceRecord.FirstUseDtAsSaved.Value.Date <> lcCheckFirstUsedDate.Date Then
                 lcCheckFirstUsedDate = cEBTIssuanceRecord.FirstUseDtAsSaved.Value.Date
-                lcCheckInsertDate = cEBTIssuanceRecord.InsertDt
 
                 Dim lcEBTsFoodItemCriteria As New Hashtable
                 lcEBTsFoodItemCriteria.Add("SFI_ID", cEBTIssuanceRecord.SFI_ID)

@@ -160,7 +160,6 @@ Partial Public Class ReturnedFormulaViewPresenter
                         View.FindEBTundistributedFood(retForm, True, _datamodule.CurrentParticipant)
                     End If
                 ElseIf _formulaTotals IsNot Nothing AndAlso _formulaTotals.Contains(returnableFood.ContainerID) Then
-                    Dim formulaTotal As Decimal = CDec(_formulaTotals(returnableFood.ContainerID))
                     If _returnableFormula.Count > 1 Then
                         retForm.QuantityNull = 1S
                     End If
@@ -169,8 +168,7 @@ Partial Public Class ReturnedFormulaViewPresenter
                 ' entries of 3 and 2 give a MaxReturnAmt of 5. They are left unset while the
                 ' returnable list is not loaded.
                 If _formulaCanBeReturned IsNot Nothing Then
-                    Dim maxReturn As Decimal = _formulaCanBeReturned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.AvailableForReturn).Sum()
-                    retForm.MaxReturnAmt = maxReturn
+                    retForm.MaxReturnAmt = _formulaCanBeReturned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.AvailableForReturn).Sum()
                     retForm.TotalPurchased = _formulaCanBeReturned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.TotalPurchases).Sum()
                     retForm.QuantityIssued = _formulaCanBeReturned.Where(Function(fiItem) fiItem.ContainerID = retForm.PCon_ID).Select(Function(fiItem) fiItem.QuantityIssued).Sum()
                 End If
@@ -210,11 +208,9 @@ Partial Public Class ReturnedFormulaViewPresenter
             ' When more has been returned than purchased, MaxReturnAmt keeps its earlier
             ' value. The function always returns Nothing.
             If retForm.TotalReturned <= retForm.TotalPurchased Then
-                Dim remainingForParticipant As Decimal
                 Dim remainingForFamily As Decimal = retForm.TotalPurchased - retForm.TotalReturned
-                remainingForParticipant = retForm.QuantityIssued - retForm.ReturnedABCOnlyParticipant - retForm.ReturnedThisParticipant
-                Dim maxReturn As Decimal = CDec(IIf(remainingForParticipant <= remainingForFamily, remainingForParticipant, remainingForFamily))
-                retForm.MaxReturnAmt = maxReturn
+                Dim remainingForParticipant As Decimal = retForm.QuantityIssued - retForm.ReturnedABCOnlyParticipant - retForm.ReturnedThisParticipant
+                retForm.MaxReturnAmt = CDec(IIf(remainingForParticipant <= remainingForFamily, remainingForParticipant, remainingForFamily))
             End If
         End If
         Return Nothing
@@ -233,7 +229,7 @@ Partial Public Class ReturnedFormulaViewPresenter
             _formula = New ClientList(Of cFIFoodItem)
             foodItems = FIFoodItems
             For Each item As cFIFoodItem In foodItems
-                If CBool(IsFormula(item.CategoryNr)) Then
+                If IsFormula(item.CategoryNr) Then
                     _formula.Add(item)
                 End If
             Next

@@ -26,8 +26,7 @@ Partial Public Class ReturnedFormulaViewPresenter
   End If
   Dim activeCardsBenefit As BenefitsData = GetCardBenefits()
   For Each formToUse In formsToUse
-   Dim firstIssuedFood As Decimal
-   firstIssuedFood = 0
+   Dim firstIssuedFood As Decimal = 0
    If (firstIssue IsNot Nothing) Then
     Dim matchingFood As cEBTIssuedFood = firstIssue.cEBTIssuedFoodList.Find(Function(IssuedFood) formToUse.IDMatches(IssuedFood.CatSubCatCode))
     If (matchingFood IsNot Nothing) Then
@@ -52,7 +51,7 @@ Partial Public Class ReturnedFormulaViewPresenter
      End If
     End If
    End If
-   formToUse.NewPurchases = (todaysPurchases) - (ebtValue)
+   formToUse.NewPurchases = todaysPurchases - ebtValue
    ' Keeps the result from going negative when the balance exceeds the issued total.
    If formToUse.NewPurchases < 0 Then
     formToUse.NewPurchases = 0

@@ -10,9 +10,6 @@ Partial Public Class ReturnedFormulaViewPresenter
     ''' Nothing.
     ''' </summary>
     Public Function UpdatePreviousPurchases(ByVal formsToUse As List(Of FormulaToReturn), Optional retFormula As cReturnedFormula = Nothing) As Decimal
-        Dim totalReturnedQty As Decimal
-        Dim totalPurchases As Decimal
-
         If formsToUse IsNot Nothing Then
 
             For Each form As FormulaToReturn In formsToUse
@@ -25,11 +22,11 @@ Partial Public Class ReturnedFormulaViewPresenter
 
                 If ebtUndistFood IsNot Nothing Then
                     form.PreviousPurchases = ebtUndistFood.Quantity
-                    form.TotalReturned = ebtUndistFood.ReturnedQty + totalReturnedQty
+                    form.TotalReturned = ebtUndistFood.ReturnedQty
 
                 Else
                     ' PreviousPurchases is left as it was when no unredeemed food matches.
-                    form.TotalReturned = totalReturnedQty
+                    form.TotalReturned = 0
 
                 End If
 
@@ -57,8 +54,6 @@ Partial Public Class ReturnedFormulaViewPresenter
                 End If
 
             End If
-
-            UpdatePreviousPurchases = totalPurchases
 
         End If
 

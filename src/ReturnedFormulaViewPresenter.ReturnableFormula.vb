@@ -124,7 +124,7 @@ Partial Public Class ReturnedFormulaViewPresenter
 
 
 
-    Private Function IsFormula(ByVal catNr As Byte)
+    Private Function IsFormula(ByVal catNr As Byte) As Boolean
 
         Dim outCome As Boolean = False
 

@@ -180,10 +180,8 @@ Partial Public Class ReturnedFormulaViewPresenter
                             attachedVR = Validation.Validate(curReturnedFormula)
 
                             If curReturnedFormula.QuantityNull.HasValue Then
-                                Dim emptyId As Guid = Guid.Empty
-
                                 'Need to confirm the container id of the formula.
-                                If Not emptyId.Equals(curReturnedFormula.PCon_ID) Then
+                                If Not Guid.Empty.Equals(curReturnedFormula.PCon_ID) Then
                                     Dim formulaTotal As Short = TotalQuantity(curReturnedFormula.PCon_ID)
                                     ' A container that is missing from _formulaTotals, or
                                     ' whose total is zero, is reported as "4832".
@@ -263,7 +261,7 @@ Partial Public Class ReturnedFormulaViewPresenter
             'If we are clearing the returned formula we will no longer have a formula in the 
             'drop down but we will still be in the first issuance so we need to only give
             'one error not two.
-            returnValue = If(attachedVRList.Count = 0 OrElse (_formulaTotals.Count > 1 And attachedVRList(0).Count = 1), True, False)
+            returnValue = (attachedVRList.Count = 0 OrElse (_formulaTotals.Count > 1 And attachedVRList(0).Count = 1))
         End If
 
         Return returnValue
@@ -298,7 +296,7 @@ Partial Public Class ReturnedFormulaViewPresenter
 
         ' This fails only when every item is new with a quantity of 0; 3 such items give 3 <
         ' 3, which is False. An empty list also fails, because 0 < 0 is False.
-        returnValue = If(retOrderCount < items.Count, True, False)
+        returnValue = retOrderCount < items.Count
         If returnValue = False Then
             'Display the error here.
             Dim vr As New ValidationResults

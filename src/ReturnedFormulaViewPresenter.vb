@@ -79,9 +79,7 @@ Partial Public Class ReturnedFormulaViewPresenter
 
     Public ReadOnly Property CurrentUserID() As Guid
         Get
-            Dim _id As Guid = Guid.Empty
-            _id = _loginService.GetStfpID()
-            Return _id
+            Return _loginService.GetStfpID()
         End Get
     End Property
 #End Region
@@ -274,13 +272,11 @@ Partial Public Class ReturnedFormulaViewPresenter
     ''' </summary>
     Public ReadOnly Property HasBeenReIssued(ByVal ReturnDate As Date) As Boolean
         Get
-            Dim noPresIssu = (From activeCard In Me.CardsToConsider _
-                            From issuance In activeCard.cEBTIssuanceList _
-                            Where ReturnDate >= issuance.EffectiveStartDt _
-                            AndAlso ReturnDate < issuance.EffectiveEndDt _
-                            Select issuance).FirstOrDefault Is Nothing
-
-            Return noPresIssu
+            Return (From activeCard In Me.CardsToConsider _
+                    From issuance In activeCard.cEBTIssuanceList _
+                    Where ReturnDate >= issuance.EffectiveStartDt _
+                    AndAlso ReturnDate < issuance.EffectiveEndDt _
+                    Select issuance).FirstOrDefault Is Nothing
         End Get
     End Property
 
@@ -301,10 +297,9 @@ Partial Public Class ReturnedFormulaViewPresenter
     End Function
 
     ''' <summary>
-    ''' Not typed, so it returns Object and callers convert it with CInt. For a calendar-month cycle
-    ''' it is always 1.
+    ''' For a calendar-month cycle it is always 1.
     ''' </summary>
-    Public ReadOnly Property FirstDayOfPeriod()
+    Public ReadOnly Property FirstDayOfPeriod() As Int16
         Get
             'get value from benefitfamily.ffu
             Dim _firstDay As Int16 = 1
@@ -343,8 +338,8 @@ Partial Public Class ReturnedFormulaViewPresenter
                 ' past the month's end is its last day. For example, day 15 gives the 15th of
                 ' last month when today is the 3rd, and day 31 is the 30th in November.
                 Dim periodMonth As Date = Date.Today.AddDays(1 - Date.Today.Day)
-                If Date.Today.Day < Math.Min(CInt(FirstDayOfPeriod), Date.DaysInMonth(periodMonth.Year, periodMonth.Month)) Then periodMonth = periodMonth.AddMonths(-1)
-                _first = periodMonth.AddDays(Math.Min(CInt(FirstDayOfPeriod), Date.DaysInMonth(periodMonth.Year, periodMonth.Month)) - 1)
+                If Date.Today.Day < Math.Min(FirstDayOfPeriod, Date.DaysInMonth(periodMonth.Year, periodMonth.Month)) Then periodMonth = periodMonth.AddMonths(-1)
+                _first = periodMonth.AddDays(Math.Min(FirstDayOfPeriod, Date.DaysInMonth(periodMonth.Year, periodMonth.Month)) - 1)
             Else
                 If CurrentFI IsNot Nothing Then
                     If CurrentFI.FirstUseDtAsSaved IsNot Nothing Then
