@@ -45,9 +45,9 @@ Partial Public Class ReturnedFormulaViewPresenter
         As ClientList(Of cFIFoodItem)
 
         Dim fifList As New ClientList(Of cFIFoodItem)
-        Dim backFIFList As New ClientList(Of cFIFoodItem)
+        Dim filteredIssuedFI As New ClientList(Of cFIFoodItem)
         Dim returnableFIF As New ClientList(Of cFIFoodItem)
-        Dim backHash As New SortedList(Of String, cFIFoodItem)
+        Dim uniqueFIList As New SortedList(Of String, cFIFoodItem)
         Dim userIssueDate As DateTime
 
         ' Both are reset so totals from an earlier participant or call do not carry over.
@@ -71,17 +71,17 @@ Partial Public Class ReturnedFormulaViewPresenter
                 userIssueDate = partebtIssuance.FirstUseDtAsSaved.Value.Date
                 fifList = FIFoodItems
 
-                If backHash IsNot Nothing Then
+                If uniqueFIList IsNot Nothing Then
                     Dim p As New Hashtable
                     p.Add("SFI_ID", partebtIssuance.SFI_ID)
                     ' Cleared so that only this issuance's SFI_ID items are scanned.
-                    backFIFList.Clear()
+                    filteredIssuedFI.Clear()
 
-                    fifList.FindIntheList(p, backFIFList)
-                    For Each fif In backFIFList
+                    fifList.FindIntheList(p, filteredIssuedFI)
+                    For Each fif In filteredIssuedFI
                         If IsFormula(fif.CategoryNr) Then
-                            If backHash.ContainsKey(fif.FIDc) = False Then
-                                backHash.Add(fif.FIDc, fif)
+                            If uniqueFIList.ContainsKey(fif.FIDc) = False Then
+                                uniqueFIList.Add(fif.FIDc, fif)
                                 _formulaTotals(fif.ContainerID) += Convert.ToInt16(fif.ItemQt)
                             Else
                                 ' A repeated FIDc overwrites the quantity rather than adding to
@@ -232,10 +232,10 @@ Partial Public Class ReturnedFormulaViewPresenter
             End If
         End If
 
-        ' Built from backHash, so containers removed from _formulaTotals still appear in the
+        ' Built from uniqueFIList, so containers removed from _formulaTotals still appear in the
         ' result.
-        For Each key As String In backHash.Keys
-            returnableFIF.Add(backHash(key))
+        For Each key As String In uniqueFIList.Keys
+            returnableFIF.Add(uniqueFIList(key))
         Next
         Return returnableFIF
     End Function

@@ -224,9 +224,9 @@ Partial Public Class ReturnedFormulaViewPresenter
         ''' </summary>
         Public ReadOnly Property AvailableForReturn As Decimal
             Get
-                Dim getTotalAvailable As Decimal = TotalPurchases - TotalReturned
-                Dim getVoucherAvailable As Decimal = (QuantityIssued - ReturnedThisParticipant) - ReturnedABCOnlyParticipant
-                Return IIf(getVoucherAvailable <= getTotalAvailable, getVoucherAvailable, getTotalAvailable)
+                Dim totalAvailable As Decimal = TotalPurchases - TotalReturned
+                Dim voucherAvailable As Decimal = (QuantityIssued - ReturnedThisParticipant) - ReturnedABCOnlyParticipant
+                Return IIf(voucherAvailable <= totalAvailable, voucherAvailable, totalAvailable)
 
             End Get
         End Property

@@ -40,9 +40,9 @@ Partial Public Class ReturnedFormulaViewPresenter
    Dim todaysPurchases As Decimal = firstIssuedFood + todaysPurchaseReturns
    Dim ebtValue As Decimal = 0
    If (activeCardsBenefit IsNot Nothing) Then
-    Dim itemCode As Integer = activeCardsBenefit.ItemCode.IndexOf(formToUse.CatSubCatCode)
-    If itemCode >= 0 Then
-     Dim quantity As String = activeCardsBenefit.AvailableUnits(itemCode)
+    Dim itemIndex As Integer = activeCardsBenefit.ItemCode.IndexOf(formToUse.CatSubCatCode)
+    If itemIndex >= 0 Then
+     Dim quantity As String = activeCardsBenefit.AvailableUnits(itemIndex)
      If (EBTDeliveryMode = "Online") Then
       ebtValue = Convert.ToDecimal(quantity)
      Else

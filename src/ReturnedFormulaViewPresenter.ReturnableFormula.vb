@@ -134,10 +134,10 @@ Partial Public Class ReturnedFormulaViewPresenter
         If _formulaCategories Is Nothing Then
             _formulaCategories = New ClientList(Of cFoodCategoryReadOnly)()
             Dim foodCat As ClientList(Of cFoodCategoryReadOnly) = _foodRuleService.GetFoodCategories(False, False)
-            Dim frmCatParmaList As New Hashtable
-            frmCatParmaList.Add("FormulaIn", True)
+            Dim frmCatParamList As New Hashtable
+            frmCatParamList.Add("FormulaIn", True)
 
-            foodCat.FindIntheList(frmCatParmaList, _formulaCategories)
+            foodCat.FindIntheList(frmCatParamList, _formulaCategories)
 
             For Each frm As cFoodCategoryReadOnly In foodCat
                 If frm.MedicalFoodIn IsNot Nothing AndAlso frm.MedicalFoodIn = True Then

@@ -285,15 +285,15 @@ Partial Public Class ReturnedFormulaViewPresenter
     ''' If several match, the last one in list order wins. Returns Nothing when none match.
     ''' </summary>
     Public Function CurrentEBT() As cParticipantEBTIssuance
-        Dim _percurrentEBT As cParticipantEBTIssuance = Nothing
+        Dim _currentEBT As cParticipantEBTIssuance = Nothing
         For Each pei As cParticipantEBTIssuance In _datamodule.CurrentParticipant.cParticipantEBTIssuanceList
             If pei.FirstUseDtAsSaved IsNot Nothing AndAlso pei.LastUseDtAsSaved IsNot Nothing Then
                 If pei.FirstUseDtAsSaved <= Date.Today AndAlso pei.LastUseDtAsSaved >= Date.Today Then
-                    _percurrentEBT = pei
+                    _currentEBT = pei
                 End If
             End If
         Next
-        Return _percurrentEBT
+        Return _currentEBT
     End Function
 
     ''' <summary>
@@ -425,8 +425,8 @@ Partial Public Class ReturnedFormulaViewPresenter
             If Me.IsEBTMode Then
                 If Me._fiFoodItems Is Nothing OrElse Me._fiFoodItems.Count = 0 Then
                     Me._fiFoodItems = New ClientList(Of cFIFoodItem)
-                    For Each frtr As FormulaToReturn In Me.FormulasToReturn
-                        Me._fiFoodItems.Add(frtr.FoodItem)
+                    For Each formToReturn As FormulaToReturn In Me.FormulasToReturn
+                        Me._fiFoodItems.Add(formToReturn.FoodItem)
                     Next
                 End If
             Else
