@@ -9,7 +9,6 @@ Imports CSDMI = TALMEBEX.ClinicServicesDataModule.Interface
 Imports FoodRuleConInt = TALMEBEX.FoodRuleController.Interface
 Imports TALMEBEX.FoodRuleController.Interface.Services
 Imports CSDM = TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports IFIB = TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
 
 Imports TALMEBEX.FoodRuleController.Interface.BusinessEntities
 Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
@@ -231,12 +230,12 @@ Partial Public Class ReturnedFormulaViewPresenter
             End Get
         End Property
 
-        Public ReadOnly Property FoodItem As IFIB.cFIFoodItem
+        Public ReadOnly Property FoodItem As CSDM.cFIFoodItem
             Get
 
                 ' The item quantity is AvailableForReturn, which is recalculated each time
                 ' this property is read.
-                Return New IFIB.cFIFoodItem With {.CategoryNr = _category, .ContainerID = _containerID, .FIDc = _desc, .ItemQt = AvailableForReturn, .SubcategoryNr = _subCat}
+                Return New CSDM.cFIFoodItem With {.CategoryNr = _category, .ContainerID = _containerID, .FIDc = _desc, .ItemQt = AvailableForReturn, .SubcategoryNr = _subCat}
             End Get
         End Property
 
